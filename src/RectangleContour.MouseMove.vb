@@ -1,0 +1,226 @@
+Namespace Vision
+Partial Public NotInheritable Class RectangleContour
+
+	''' <summary>
+	''' Resizes the first item being added so it spans InitPoint and the cursor in either direction.
+	''' For InitPoint.X=100 and cursor X=60 the width is 40 and the centre 80.
+	''' </summary>
+	Friend Shared Sub MouseMove(View As ImageViewer)
+		Dim isAdd As Boolean = True
+		For i = 0 To View.Roi.Count - 1
+			If isAdd = View.Roi.Item(i).IsAdding Then
+				Select Case View.Roi.Item(i).Type
+					Case Contour.ContourType.Rectangle
+						Dim rect = DirectCast(View.Roi.Item(i).EditObj.obj, RectangleContour)
+						rect.Width = Math.Abs(View.MousePoint.X - View.Roi.InitPoint.X)
+						If View.MousePoint.X >= View.Roi.InitPoint.X Then
+							rect.Center.X = View.Roi.InitPoint.X + rect.Width / 2
+						Else
+							rect.Center.X = View.MousePoint.X + rect.Width / 2
+						End If
+						rect.Height = Math.Abs(View.MousePoint.Y - View.Roi.InitPoint.Y)
+						If View.MousePoint.Y >= View.Roi.InitPoint.Y Then
+							rect.Center.Y = View.Roi.InitPoint.Y + rect.Height / 2
+						Else
+							rect.Center.Y = View.MousePoint.Y + rect.Height / 2
+						End If
+						View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+					Case Else
+				End Select
+				' Only one item is handled per move, even when it is not a rectangle.
+				Exit For
+			End If
+		Next
+	End Sub
+	''' <summary>
+	''' Drags the handle in PosNum against the fixed InitPoint. For corners, InitPoint stays the
+	''' anchor for the whole drag; the handle number only tracks which side of it the cursor is on,
+	''' so switching handles keeps the anchor valid.
+	''' </summary>
+	Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
+		Dim isTrue As Boolean = True
+		Dim isLeft As Boolean, isUp As Boolean
+		Dim edWidth As Single, edHeight As Single
+		Dim rectangle As RectangleContour, pt As PointContour
+		Dim posNum = View.Roi.Item(i).EditObj.PosNum
+		Select Case posNum
+			Case 1
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.X > View.Roi.InitPoint.X Then
+					isLeft = True
+				End If
+				If pt.Y > View.Roi.InitPoint.Y Then
+					isUp = True
+				End If
+				' When the cursor crosses the anchor, only the handle number changes and the
+				' rectangle keeps its size for this move; the next move resizes through the new
+				' case. Equal coordinates do not switch and give zero width or height.
+				If isTrue = (isLeft AndAlso isUp) Then
+					View.Roi.Item(i).EditObj.PosNum = 3
+				Else
+					If isTrue = isLeft Then
+						View.Roi.Item(i).EditObj.PosNum = 2
+					Else
+						If isTrue = isUp Then
+							View.Roi.Item(i).EditObj.PosNum = 4
+						Else
+							edWidth = (pt.X - View.Roi.InitPoint.X)
+							edHeight = (pt.Y - View.Roi.InitPoint.Y)
+							' The centre is the midpoint of cursor and anchor: with anchor (100,
+							' 100) and cursor (40, 70), edWidth is -60 and edHeight -30, giving
+							' width 60, height 30 and centre (70, 85).
+							rectangle.Width = Math.Abs(edWidth)
+							rectangle.Height = Math.Abs(edHeight)
+							rectangle.Center.X = pt.X - edWidth / 2
+							rectangle.Center.Y = pt.Y - edHeight / 2
+							View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+						End If
+					End If
+				End If
+			Case 2
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.X < View.Roi.InitPoint.X Then
+					isLeft = True
+				End If
+				If pt.Y > View.Roi.InitPoint.Y Then
+					isUp = True
+				End If
+				If isTrue = (isLeft AndAlso isUp) Then
+					View.Roi.Item(i).EditObj.PosNum = 4
+				Else
+					If isTrue = isLeft Then
+						View.Roi.Item(i).EditObj.PosNum = 1
+					Else
+						If isTrue = isUp Then
+							View.Roi.Item(i).EditObj.PosNum = 3
+						Else
+							edWidth = (pt.X - View.Roi.InitPoint.X)
+							edHeight = (pt.Y - View.Roi.InitPoint.Y)
+							rectangle.Width = Math.Abs(edWidth)
+							rectangle.Height = Math.Abs(edHeight)
+							rectangle.Center.X = pt.X - edWidth / 2
+							rectangle.Center.Y = pt.Y - edHeight / 2
+							View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+						End If
+					End If
+				End If
+			Case 3
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.X < View.Roi.InitPoint.X Then
+					isLeft = True
+				End If
+				If pt.Y < View.Roi.InitPoint.Y Then
+					isUp = True
+				End If
+				If isTrue = (isLeft AndAlso isUp) Then
+					View.Roi.Item(i).EditObj.PosNum = 1
+				Else
+					If isTrue = isLeft Then
+						View.Roi.Item(i).EditObj.PosNum = 4
+					Else
+						If isTrue = isUp Then
+							View.Roi.Item(i).EditObj.PosNum = 2
+						Else
+							edWidth = (pt.X - View.Roi.InitPoint.X)
+							edHeight = (pt.Y - View.Roi.InitPoint.Y)
+							rectangle.Width = Math.Abs(edWidth)
+							rectangle.Height = Math.Abs(edHeight)
+							rectangle.Center.X = pt.X - edWidth / 2
+							rectangle.Center.Y = pt.Y - edHeight / 2
+							View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+						End If
+					End If
+				End If
+			Case 4
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.X > View.Roi.InitPoint.X Then
+					isLeft = True
+				End If
+				If pt.Y < View.Roi.InitPoint.Y Then
+					isUp = True
+				End If
+				If isTrue = (isLeft AndAlso isUp) Then
+					View.Roi.Item(i).EditObj.PosNum = 2
+				Else
+					If isTrue = isLeft Then
+						View.Roi.Item(i).EditObj.PosNum = 3
+					Else
+						If isTrue = isUp Then
+							View.Roi.Item(i).EditObj.PosNum = 1
+						Else
+							edWidth = (pt.X - View.Roi.InitPoint.X)
+							edHeight = (pt.Y - View.Roi.InitPoint.Y)
+							rectangle.Width = Math.Abs(edWidth)
+							rectangle.Height = Math.Abs(edHeight)
+							rectangle.Center.X = pt.X - edWidth / 2
+							rectangle.Center.Y = pt.Y - edHeight / 2
+							View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+						End If
+					End If
+				End If
+			Case 5
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				' The centre is placed at the converted cursor point, so the size is unchanged.
+				View.Roi.Item(i).Shape.MoveTo(pt.X, pt.Y)
+				View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+			Case 6
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				' Top edge: only height and centre Y change; crossing below the opposite edge
+				' hands over to the bottom handle.
+				If pt.Y > View.Roi.InitPoint.Y Then isUp = True
+				If isTrue = isUp Then
+					View.Roi.Item(i).EditObj.PosNum = 8
+				Else
+					edHeight = (pt.Y - View.Roi.InitPoint.Y)
+					rectangle.Height = Math.Abs(edHeight)
+					rectangle.Center.Y = pt.Y - edHeight / 2
+					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+				End If
+			Case 7
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.X < View.Roi.InitPoint.X Then isLeft = True
+				If isTrue = isLeft Then
+					View.Roi.Item(i).EditObj.PosNum = 9
+				Else
+					edWidth = (pt.X - View.Roi.InitPoint.X)
+					rectangle.Width = Math.Abs(edWidth)
+					rectangle.Center.X = pt.X - edWidth / 2
+					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+				End If
+			Case 8
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				If pt.Y < View.Roi.InitPoint.Y Then isUp = True
+				If isTrue = isUp Then
+					View.Roi.Item(i).EditObj.PosNum = 6
+				Else
+					edHeight = (pt.Y - View.Roi.InitPoint.Y)
+					rectangle.Height = Math.Abs(edHeight)
+					rectangle.Center.Y = pt.Y - edHeight / 2
+					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+				End If
+			Case 9
+				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
+				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+				' Unlike the other edges, the width is updated before testing the crossing, and
+				' the change event is raised only when the handle does not switch.
+				If pt.X > View.Roi.InitPoint.X Then isLeft = True
+				edWidth = (pt.X - View.Roi.InitPoint.X)
+				rectangle.Width = Math.Abs(edWidth)
+				rectangle.Center.X = pt.X - edWidth / 2
+				If isTrue = isLeft Then
+					View.Roi.Item(i).EditObj.PosNum = 7
+				Else
+					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
+				End If
+		End Select
+	End Sub
+End Class
+End Namespace
