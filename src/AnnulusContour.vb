@@ -327,11 +327,11 @@ Namespace Vision
             View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
             Select Case View.Roi.Item(i).EditObj.PosNum
                 Case AnnulusContour.PosType.Center, AnnulusContour.PosType.Mid
-                    View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Item(View.Image).ComplementaryColor
+                    View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     View.Panel1.Cursor = Cursors.SizeAll
                     OnRefresh = True
                 Case AnnulusContour.PosType.InnerStart, AnnulusContour.PosType.InnerEnd, AnnulusContour.PosType.OuterStart, AnnulusContour.PosType.OuterEnd, AnnulusContour.PosType.Inner, AnnulusContour.PosType.Outer, AnnulusContour.PosType.StartLine, AnnulusContour.PosType.EndLine
-                    View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Item(View.Image).ComplementaryColor
+                    View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     View.Panel1.Cursor = Cursors.Cross
                     OnRefresh = True
             End Select

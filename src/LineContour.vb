@@ -191,7 +191,7 @@ Namespace Vision
             Select Case View.Roi.Item(i).EditObj.PosNum
                 Case 1
                     If View.Roi.Item(i).IsScope = True Then
-                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Item(View.Image).ComplementaryColor
+                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else
                         View.Roi.Item(i).EditObj.color = View.Roi.DefaultColor
                     End If
@@ -199,7 +199,7 @@ Namespace Vision
                     OnRefresh = True
                 Case 2
                     If View.Roi.Item(i).IsScope = True Then
-                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Item(View.Image).ComplementaryColor
+                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else
                         View.Roi.Item(i).EditObj.color = View.Roi.DefaultColor
                     End If
@@ -207,7 +207,7 @@ Namespace Vision
                     OnRefresh = True
                 Case 3
                     If View.Roi.Item(i).IsScope = True Then
-                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Item(View.Image).ComplementaryColor
+                        View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else
                         View.Roi.Item(i).EditObj.color = View.Roi.DefaultColor
                     End If

@@ -670,24 +670,24 @@ Public NotInheritable Class RotatedRectangleContour
         Dim Side As Integer = View.Roi.Item(i).EditObj.PosNum
         Select Case Side
             Case 1
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 ' OnRefresh is only ever set to True here, so the caller must reset it.
                 OnRefresh = True
             Case 2
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
             Case 3
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
             Case 4
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
             Case 5
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 ' The cursor is chosen in 45-degree bands centred on multiples of 45. A value on a
                 ' band boundary takes the first branch that matches. For example, Angle 30 falls
@@ -703,7 +703,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 6
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
@@ -716,7 +716,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 7
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 ' Handles on the height axis move across it, so their cursors are turned 90
                 ' degrees from those of the width-axis handles.
@@ -731,7 +731,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 8
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
@@ -744,11 +744,11 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 13, 14
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.SizeAll
                 OnRefresh = True
             Case 9
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
@@ -761,7 +761,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 10
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
@@ -774,7 +774,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 11
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
@@ -787,7 +787,7 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 OnRefresh = True
             Case 12
-                View.Roi.Item(i).EditObj.color = View.Roi.Item(i).Color(View.Image).ComplementaryColor
+                View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Circle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
