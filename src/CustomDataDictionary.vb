@@ -1,35 +1,50 @@
 Namespace Vision
     Public NotInheritable Class CustomDataDictionary
+        Private ReadOnly store As New Dictionary(Of String, Object)
+
         Public Sub New()
         End Sub
 
         Public ReadOnly Property Count As Integer
+            Get
+                Return store.Count
+            End Get
+        End Property
 
-        ''' <summary>
-        ''' The setter discards the value, so Get returns Nothing for every key, even one just
-        ''' assigned.
-        ''' </summary>
         Default Public Property Item(key As String) As Object
             Get
-                Return Nothing
+                Return store(key)
             End Get
             Set(value As Object)
+                store(key) = value
             End Set
         End Property
 
-        ''' <summary>
-        ''' Keys and Values are never assigned, so they stay Nothing, and Count stays 0.
-        ''' </summary>
         Public ReadOnly Property Keys As System.Collections.Generic.ICollection(Of String)
+            Get
+                Return store.Keys
+            End Get
+        End Property
+
         Public ReadOnly Property Values As System.Collections.Generic.ICollection(Of Object)
+            Get
+                Return store.Values
+            End Get
+        End Property
 
         Public Sub Add(key As String, value As Object)
+            store.Add(key, value)
         End Sub
 
         Public Sub Clear()
+            store.Clear()
         End Sub
 
+        ''' <summary>
+        ''' Stores the bytes under key, in place of any value kept there.
+        ''' </summary>
         Public Sub SetDataRawBytes(key As String, value As Byte())
+            store(key) = value
         End Sub
 
         Public Overrides Function ToString() As String
@@ -37,25 +52,23 @@ Namespace Vision
         End Function
 
         Public Function ContainsKey(key As String) As Boolean
-            Return False
+            Return store.ContainsKey(key)
         End Function
 
         Public Function Remove(key As String) As Boolean
-            Return False
+            Return store.Remove(key)
         End Function
 
         ''' <summary>
-        ''' Returns Nothing even after SetDataRawBytes with the same key.
+        ''' Returns the bytes stored under key, or Nothing when the key is missing or its value is
+        ''' not a Byte().
         ''' </summary>
         Public Function GetDataRawBytes(key As String) As Byte()
-            Return Nothing
+            Return If(store.ContainsKey(key), TryCast(store(key), Byte()), Nothing)
         End Function
 
-        ''' <summary>
-        ''' Always returns False and never assigns value, so callers keep whatever they passed in.
-        ''' </summary>
         Public Function TryGetValue(key As String, ByRef value As Object) As Boolean
-            Return False
+            Return store.TryGetValue(key, value)
         End Function
     End Class
 End Namespace
