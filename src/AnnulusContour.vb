@@ -67,6 +67,7 @@ Namespace Vision
             Me.OuterRadius = Annulus.OuterRadius
             Me.StartAngle = Annulus.StartAngle
             Me.EndAngle = Annulus.EndAngle
+            Me.IntervalAngle = Annulus.IntervalAngle
         End Sub
         ''' <summary>將所有點物件依據傳入之X, Y值進行平移，若傳入負數時，會往反方向做平移運動。</summary>
         ''' <param name="dx">X軸方向平移值。</param>
@@ -88,7 +89,6 @@ Namespace Vision
         ''' <summary>複製一個與此物件元件完全一樣的新圖形元件。</summary>
         ''' <returns>新圖形元件</returns>
         Public Overrides Function Clone() As Shape
-            ' The copy constructor does not copy IntervalAngle, so the copy has the default of 10.
             Return New AnnulusContour(Me)
         End Function
 

@@ -62,6 +62,8 @@ Public NotInheritable Class Arc1Contour
         Me.MidPoint.Y = Arc.MidPoint.Y
         Me.EndPoint.X = Arc.EndPoint.X
         Me.EndPoint.Y = Arc.EndPoint.Y
+        Me.ArcDir = Arc.ArcDir
+        Me.Circle = Arc.Circle
     End Sub
 
 #End Region

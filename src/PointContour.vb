@@ -41,6 +41,7 @@ Public NotInheritable Class PointContour : Inherits Shape
         X = Point.X
         Y = Point.Y
         C = Point.C
+        symbol = Point.symbol
     End Sub
 
     Public Sub New(Point As PointF)

@@ -233,14 +233,13 @@ Public NotInheritable Class VisionImage
             _bitmap.LockBits()
             For x As Integer = 0 To Width - 1
                 For y As Integer = 0 To Height - 1
-                    ' The mask is read at (x - MaskOffset.X, y + MaskOffset.Y), because
-                    ' subtracting -MaskOffset.Y adds it. With offset (5, 3), image pixel (5, 5)
-                    ' uses mask pixel (0, 8). Mask positions off the mask come back white from
+                    ' The mask is read at (x - MaskOffset.X, y - MaskOffset.Y). With offset (5, 3), image
+                    ' pixel (5, 5) uses mask pixel (0, 2). Mask positions off the mask come back white from
                     ' GetPixel(Double, Double). White is not black, so those image pixels are
                     ' painted.
-                    If mask.GetPixel(x - MaskOffset.X, y - -MaskOffset.Y).Grayscale > 0 Then
+                    If mask.GetPixel(x - MaskOffset.X, y - MaskOffset.Y).Grayscale > 0 Then
                         _bitmap.SetPixel(x, y, value.Color)
-                    ElseIf mask.GetPixel(x - MaskOffset.X, y - -MaskOffset.Y).Color <> Rgb32Value.BlackColor Then
+                    ElseIf mask.GetPixel(x - MaskOffset.X, y - MaskOffset.Y).Color <> Rgb32Value.BlackColor Then
                         _bitmap.SetPixel(x, y, value.Color)
                     End If
                 Next
