@@ -814,7 +814,7 @@ Public NotInheritable Class VisionImage
                     ' Sampling takes one point per whole degree from StartAngle. With StartAngle
                     ' 30 and SweepAngle 90, that gives 90 samples at 30 through 119 degrees. i /
                     ' (180 / PI) converts degrees to radians.
-                    If arc.SweepAngle > 1 Then
+                    If Math.Abs(arc.SweepAngle) > 1 Then
                         If arc.SweepAngle >= 0 Then
                             For i As Single = arc.StartAngle To arc.StartAngle + arc.SweepAngle - 1
                                 _List_PixelValue.Add(GetPixel(New PointContour(CSng(arc.Center.X + arc.Radius * Math.Cos(i / (180 / Math.PI))), CSng(arc.Center.Y + arc.Radius * Math.Sin(i / (180 / Math.PI))), PointContour.PointSymbolType.Cross)).Color)
@@ -825,7 +825,7 @@ Public NotInheritable Class VisionImage
                             Next
                         End If
                     Else
-                        _List_PixelValue.Add(GetPixel(New PointContour(CSng(arc.Center.X + arc.Radius * Math.Cos(arc.SweepAngle / (180 / Math.PI))), CSng(arc.Center.Y + arc.Radius * Math.Sin(arc.SweepAngle / (180 / Math.PI))), PointContour.PointSymbolType.Cross)).Color)
+                        _List_PixelValue.Add(GetPixel(New PointContour(CSng(arc.Center.X + arc.Radius * Math.Cos(arc.StartAngle / (180 / Math.PI))), CSng(arc.Center.Y + arc.Radius * Math.Sin(arc.StartAngle / (180 / Math.PI))), PointContour.PointSymbolType.Cross)).Color)
                     End If
 
                     _PixelValue1D = New PixelValue1D(_List_PixelValue.ToArray)
@@ -1137,16 +1137,13 @@ Public NotInheritable Class VisionImage
         Try
 
             If _image IsNot Nothing Then
-                '现在要先在_image上画图才会把图画上去
                 _BitmapT = DirectCast(_image.Clone(), System.Drawing.Bitmap)
 
-                ' The overlays are drawn through _Graphics into _image itself, not into the copy
-                ' _BitmapT taken just before. The returned bitmap therefore holds the pixels as
-                ' they were before this call's overlay drawing, while the drawn overlays stay in
-                ' _image and appear in later copies and in WriteFile.
+                ' The overlays are drawn into the copy _BitmapT, so _image keeps its own pixels.
+                Dim _GraphicsT As Graphics = Graphics.FromImage(_BitmapT)
                 If Overlays.OverlayDefault.Item.Count > 0 Then
                     For j As Integer = 0 To Overlays.OverlayDefault.Item.Count - 1
-                        Overlays.OverlayDefault.Draw(_Graphics, Overlays.OverlayDefault.Item.Item(j), 0, 0, 1.0)
+                        Overlays.OverlayDefault.Draw(_GraphicsT, Overlays.OverlayDefault.Item.Item(j), 0, 0, 1.0)
                     Next
                 End If
 
@@ -1154,10 +1151,11 @@ Public NotInheritable Class VisionImage
                 For i As Integer = 0 To Overlays.OverlayList.Count - 1
                     If Overlays.OverlayList(i).Item.Count > 0 Then
                         For j As Integer = 0 To Overlays.OverlayList(i).Item.Count - 1
-                            Overlays.OverlayList(i).Draw(_Graphics, Overlays.OverlayList(i).Item.Item(j), 0, 0, 1.0)
+                            Overlays.OverlayList(i).Draw(_GraphicsT, Overlays.OverlayList(i).Item.Item(j), 0, 0, 1.0)
                         Next
                     End If
                 Next i
+                _GraphicsT.Dispose()
 
             End If
             ' The caller owns the returned bitmap. _BitmapT is disposed in Finally only after this
