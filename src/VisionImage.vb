@@ -889,7 +889,7 @@ Public NotInheritable Class VisionImage
                             Dim dR As Double = (R2 - R1) / Int(RA)
                             StartA = -RA / Int(RA)
 
-                            For i As Double = A1 To A1 - RA + arc.Circle * 360 Step StartA
+                            For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StartA
                                 Dim polypoint As New PointContour
                                 If i <= A1 - RA Then
                                     polypoint.X = CSng(arc.MidPoint.X + R2 * Math.Cos(i / (180 / Math.PI)))
@@ -931,7 +931,7 @@ Public NotInheritable Class VisionImage
                             Else
                                 StartA = -RA / Int(RA)
 
-                                For i As Double = A1 To A1 - RA + arc.Circle * 360 Step StartA
+                                For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StartA
                                     Dim polypoint As New PointContour
                                     polypoint.X = CSng(arcinfo.Center.X + arcinfo.R * Math.Cos(i / (180 / Math.PI)))
                                     polypoint.Y = CSng(arcinfo.Center.Y + arcinfo.R * Math.Sin(i / (180 / Math.PI)))

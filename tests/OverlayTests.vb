@@ -44,6 +44,8 @@ Public Class OverlayTests
         Assert.Equal(91, ccw.Length) : Assert.Equal(New Point(100, 150), ccw.Last())
         Dim cw = Samples(image, New Arc1Contour(P(150, 100), P(100, 100), P(100, 150), Arc1Contour.ArcType.Center, Overlay.Arc_Dir.顺时针))
         Assert.Equal(271, cw.Length) : Assert.Equal(New Point(100, 50), cw(90))
+        ' A whole turn more, in the arc's own direction.
+        Assert.Equal(631, Samples(image, New Arc1Contour(P(150, 100), P(100, 100), P(100, 150), Arc1Contour.ArcType.Center, Overlay.Arc_Dir.顺时针) With {.Circle = 1}).Length)
         ' Three-point type: the circle through the points, turning through the middle point.
         For Each middle In {P(100, 150), P(100, 50)}
             Dim three = Samples(image, New Arc1Contour(P(150, 100), middle, P(50, 100), Arc1Contour.ArcType.Three))
