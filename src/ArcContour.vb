@@ -198,7 +198,7 @@ Public NotInheritable Class ArcContour
                 If Math.Abs(Angle - Arc.StartAngle) < 180 Then
                     Arc.SweepAngle -= Angle - Arc.StartAngle
                 Else
-                    Arc.SweepAngle -= 360 - Angle - Arc.StartAngle
+                    Arc.SweepAngle -= Angle - Arc.StartAngle - Math.Sign(Angle - Arc.StartAngle) * 360
                 End If
                 ' VB Mod keeps the sign of the dividend, so the sweep stays between -360 and 360
                 ' but may be negative.

@@ -209,15 +209,13 @@ Partial Public NotInheritable Class RectangleContour
 			Case 9
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-				' Unlike the other edges, the width is updated before testing the crossing, and
-				' the change event is raised only when the handle does not switch.
 				If pt.X > View.Roi.InitPoint.X Then isLeft = True
-				edWidth = (pt.X - View.Roi.InitPoint.X)
-				rectangle.Width = Math.Abs(edWidth)
-				rectangle.Center.X = pt.X - edWidth / 2
 				If isTrue = isLeft Then
 					View.Roi.Item(i).EditObj.PosNum = 7
 				Else
+					edWidth = (pt.X - View.Roi.InitPoint.X)
+					rectangle.Width = Math.Abs(edWidth)
+					rectangle.Center.X = pt.X - edWidth / 2
 					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
 				End If
 		End Select

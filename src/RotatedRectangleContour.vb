@@ -471,7 +471,7 @@ Public NotInheritable Class RotatedRectangleContour
                 LocX = True
                 Select Case LocX
                     Case LocCk AndAlso LocCd
-                        View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
+                        View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
                         Exit Sub
                     Case LocCk
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
@@ -511,7 +511,7 @@ Public NotInheritable Class RotatedRectangleContour
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
                         Exit Sub
                     Case LocCd
-                        View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
+                        View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
                         Exit Sub
                     Case Else
                 End Select
