@@ -74,6 +74,7 @@ Public Class ImageViewer : Inherits UserControl
             ImageT = value
             If value IsNot Nothing AndAlso Not value.ImageViewerList.Contains(Me) Then value.ImageViewerList.Add(Me)
             OnImageChange(value)
+            OnRefreshImage()
         End Set
     End Property
 
@@ -106,9 +107,12 @@ Public Class ImageViewer : Inherits UserControl
         Panel1.Invalidate()
     End Sub
 
+    ''' <summary>
+    ''' Fits the view to a new size. VisionImage refreshes the buffer just before it calls this.
+    ''' </summary>
     Friend Sub OnImageChange(image As VisionImage)
         UpdateImgRect()
-        OnRefreshImage()
+        Panel1.Invalidate()
     End Sub
 
     Private Sub UpdateImgRect()

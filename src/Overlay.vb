@@ -118,7 +118,6 @@ Public Class Overlay
         Dim d = 2 * (CDbl(p1.X) * (p2.Y - p3.Y) + CDbl(p2.X) * (p3.Y - p1.Y) + CDbl(p3.X) * (p1.Y - p2.Y))
         If Math.Abs(d) < 0.000001 Then Return False
         Dim s1 = CDbl(p1.X) ^ 2 + CDbl(p1.Y) ^ 2, s2 = CDbl(p2.X) ^ 2 + CDbl(p2.Y) ^ 2, s3 = CDbl(p3.X) ^ 2 + CDbl(p3.Y) ^ 2
-        If info Is Nothing Then info = New ArcPass
         info.Center = New PointContour(CSng((s1 * (p2.Y - p3.Y) + s2 * (p3.Y - p1.Y) + s3 * (p1.Y - p2.Y)) / d),
                                        CSng((s1 * (p3.X - p2.X) + s2 * (p1.X - p3.X) + s3 * (p2.X - p1.X)) / d))
         info.R = GetDistance(info.Center, p1)
@@ -204,10 +203,8 @@ Public Class Overlay
                         If radius > 0 Then g.DrawArc(pen, c.X, c.Y, 2 * radius * z, 2 * radius * z, a.StartAngle, sweep)
                     Next
                     If sweep < 360 Then
-                        For Each edge In {a.StartAngle, a.EndAngle}
-                            Dim r = edge * Math.PI / 180
-                            g.DrawLine(pen, map(a.Center.X + a.InnerRadius * Math.Cos(r), a.Center.Y + a.InnerRadius * Math.Sin(r)),
-                                            map(a.Center.X + a.OuterRadius * Math.Cos(r), a.Center.Y + a.OuterRadius * Math.Sin(r)))
+                        For Each edge In {a.Line(AnnulusContour.PosType.StartLine), a.Line(AnnulusContour.PosType.EndLine)}
+                            g.DrawLine(pen, map(edge.Start.X, edge.Start.Y), map(edge.End.X, edge.End.Y))
                         Next
                     End If
             End Select

@@ -58,10 +58,6 @@ Public Structure Rgb32Value
     Public Shared Operator <>(a As Rgb32Value, b As Rgb32Value) As Boolean
         Return Not a = b
     End Operator
-
-    Public Overrides Function ToString() As String
-        Return ColorT.ToString()
-    End Function
 End Structure
 
 ''' <summary>

@@ -139,9 +139,9 @@ Public Class ViewerRoi : Inherits Roi
                 Dim a As AnnulusContour = shape
                 If code = 1 OrElse code = 10 Then Return a.Center
                 If code < 4 OrElse code > 7 Then Return Nothing
-                Dim radius = If(code <= 5, a.InnerRadius, a.OuterRadius)
-                Dim angle = If(code Mod 2 = 0, a.StartAngle, a.EndAngle) * Math.PI / 180
-                Return New PointContour(CSng(a.Center.X + radius * Math.Cos(angle)), CSng(a.Center.Y + radius * Math.Sin(angle)))
+                ' InnerStart and OuterStart end the start line, InnerEnd and OuterEnd the end line.
+                Dim edge = a.Line(If(code Mod 2 = 0, AnnulusContour.PosType.StartLine, AnnulusContour.PosType.EndLine))
+                Return If(code <= 5, edge.Start, edge.End)
             Case TypeOf shape Is OpenClosedContour
                 Dim points = CType(shape, OpenClosedContour).Points
                 Return If(code = 1, points(0), points(code - 2))
