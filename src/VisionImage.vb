@@ -1189,9 +1189,7 @@ Public NotInheritable Class VisionImage
     End Sub
     Public Sub WriteFile(ByVal fileName As String)
         If _image IsNot Nothing Then
-            ' The full backing bitmap is saved. When it is larger than the logical size, the file
-            ' includes the area outside Width x Height.
-            Dim _ImageT As System.Drawing.Image = DirectCast(_image.Clone(), System.Drawing.Image)
+            Dim _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
             ' Without a format argument, the file format is not taken from the file name's
             ' extension.
             _ImageT.Save(fileName)
@@ -1200,7 +1198,7 @@ Public NotInheritable Class VisionImage
     End Sub
     Public Sub WriteFile(ByVal fileName As String, ByVal format As Imaging.ImageFormat)
         If _image IsNot Nothing Then
-            Dim _ImageT As System.Drawing.Image = DirectCast(_image.Clone(), System.Drawing.Image)
+            Dim _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
             _ImageT.Save(fileName, format)
             _ImageT.Dispose()
         End If

@@ -37,6 +37,7 @@ Public Class VisionImageTests
         For Each name In {"plain", "bmp"}
             Using written As New Bitmap(IO.Path.Combine(folder, name))
                 Assert.True(written.GetPixel(5, 5).R > 200 AndAlso written.GetPixel(5, 5).G < 50)
+                Assert.Equal({image.Width, image.Height}, {written.Width, written.Height})
                 If name = "bmp" Then Assert.Equal(ImageFormat.Bmp, written.RawFormat)
             End Using
         Next
