@@ -117,6 +117,7 @@ Public Class ContourList(Of T)
     End Sub
 
     Public Sub Clear()
+        Dim old As PointContour3D() = alist.ToArray()
         For i As Integer = 0 To alist.Count - 1
             alist(i) = Nothing
         Next
@@ -129,15 +130,15 @@ Public Class ContourList(Of T)
                 Dim o As PolylineContour3D = CType(Obj, PolylineContour3D)
                 o.Points.Clear()
                 o.Children.Clear()
-                For i As Integer = 0 To alist.Count - 1
-                    RemoveHandler alist(i).PointChangedEvent, AddressOf o.PointChangedEventHandler
+                For i As Integer = 0 To old.Length - 1
+                    RemoveHandler old(i).PointChangedEvent, AddressOf o.PointChangedEventHandler
                 Next
             Case TypeOf Obj Is CurveContour3D
                 Dim o As CurveContour3D = CType(Obj, CurveContour3D)
                 o.Points.Clear()
                 o.Children.Clear()
-                For i As Integer = 0 To alist.Count - 1
-                    RemoveHandler alist(i).PointChangedEvent, AddressOf o.PointChangedEventHandler
+                For i As Integer = 0 To old.Length - 1
+                    RemoveHandler old(i).PointChangedEvent, AddressOf o.PointChangedEventHandler
                 Next
         End Select
     End Sub
@@ -224,7 +225,7 @@ Public Class ContourList(Of T)
         If index < 0 OrElse alist.Count < 1 Then
             Throw New ArgumentException("Index is Input Error!")
         End If
-        If count - index > alist.Count Then
+        If index + count > alist.Count Then
             Throw New ArgumentException("Count is Input Error!")
         End If
         Select Case True
@@ -279,9 +280,10 @@ Public Class ContourList(Of T)
                 item.IsRoi = o.IsRoi
                 item.Visible = o.ShowPoint
                 item.ShowDirArrow = o.ShowDirArrow
-                ' The owner's KeyPoints, its Children and this list are all written at the same
-                ' index, so the three must stay aligned.
-                o.KeyPoints.Insert(index, item)
+                ' The owner's Children and this list are written at the same index, so they must
+                ' stay aligned. The owner's KeyPoints is this list itself, which must not call
+                ' itself again.
+                If o.KeyPoints IsNot Me Then o.KeyPoints.Insert(index, item)
                 o.Children.Insert(index, item)
                 AddHandler item.PointChangedEvent, AddressOf o.PointChangedEventHandler
                 alist.Insert(index, item)
@@ -291,7 +293,7 @@ Public Class ContourList(Of T)
                 item.IsRoi = o.IsRoi
                 item.Visible = o.ShowPoint
                 item.ShowDirArrow = o.ShowDirArrow
-                o.KeyPoints.Insert(index, item)
+                If o.KeyPoints IsNot Me Then o.KeyPoints.Insert(index, item)
                 o.Children.Insert(index, item)
                 AddHandler item.PointChangedEvent, AddressOf o.PointChangedEventHandler
                 alist.Insert(index, item)
@@ -334,18 +336,22 @@ Public Class ContourList(Of T)
                     value.IsRoi = o.IsRoi
                     value.Visible = o.ShowPoint
                     value.ShowDirArrow = o.ShowDirArrow
-                    ' The owner's KeyPoints and Children slots are replaced first. The list slot
-                    ' is replaced last, for any owner type.
-                    o.KeyPoints.Item(index) = value
+                    ' The owner's Children slot is replaced first (KeyPoints is this list itself).
+                    ' The list slot is replaced last, for any owner type.
+                    If o.KeyPoints IsNot Me Then o.KeyPoints.Item(index) = value
                     o.Children.Item(index) = value
+                    RemoveHandler alist(index).PointChangedEvent, AddressOf o.PointChangedEventHandler
+                    AddHandler value.PointChangedEvent, AddressOf o.PointChangedEventHandler
                     o.Updata()
                 Case TypeOf Obj Is CurveContour3D
                     Dim o As CurveContour3D = CType(Obj, CurveContour3D)
                     value.IsRoi = o.IsRoi
                     value.Visible = o.ShowPoint
                     value.ShowDirArrow = o.ShowDirArrow
-                    o.KeyPoints.Item(index) = value
+                    If o.KeyPoints IsNot Me Then o.KeyPoints.Item(index) = value
                     o.Children.Item(index) = value
+                    RemoveHandler alist(index).PointChangedEvent, AddressOf o.PointChangedEventHandler
+                    AddHandler value.PointChangedEvent, AddressOf o.PointChangedEventHandler
                     o.Updata()
             End Select
             alist(index) = value

@@ -35,7 +35,7 @@ Public NotInheritable Class CurveContour
     End Sub
     Public Sub New(Curve As CurveContour)
         Me.Points.Clear()
-        Me.Points.AddRange(Curve.Points)
+        Me.Points.AddRange(Curve.Points.ConvertAll(Function(p) New PointContour(p)))
     End Sub
 #End Region
 

@@ -77,14 +77,14 @@ Public Class DJpos
         If System.IO.File.Exists(Filepath) = False Then Return Result.FileErr
         Dim st As New System.IO.StreamReader(Filepath, System.Text.Encoding.UTF8)
         Dim j, c0, c1, c2, c3, c4, c5 As Integer
-        ' Counters start at each station's existing record count, so the numbers continue from
-        ' earlier imports.
-        c0 = DJposData.Item(0).Count
-        c1 = DJposData.Item(1).Count
-        c2 = DJposData.Item(2).Count
-        c3 = DJposData.Item(3).Count
-        c4 = DJposData.Item(4).Count
-        c5 = DJposData.Item(5).Count
+        ' Counters start at each station's count of start records, the last group number used, so
+        ' the numbers continue from earlier imports.
+        c0 = posNum_station(0)
+        c1 = posNum_station(1)
+        c2 = posNum_station(2)
+        c3 = posNum_station(3)
+        c4 = posNum_station(4)
+        c5 = posNum_station(5)
         While Not st.EndOfStream
             Dim v As String = st.ReadLine
             Dim varray() As String = v.Split(",")

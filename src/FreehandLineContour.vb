@@ -27,7 +27,7 @@ Namespace Vision
         Public Sub New(ByVal FreehandLine As FreehandLineContour)
             MyBase.New()
             Points.Clear()
-            Points.AddRange(FreehandLine.Points)
+            Points.AddRange(FreehandLine.Points.ConvertAll(Function(p) New PointContour(p)))
         End Sub
         Public Overrides Sub Move(ByVal dx As Single, ByVal dy As Single)
             If Points.Count > 0 Then

@@ -28,7 +28,7 @@ Namespace Vision
         Public Sub New(ByVal FreehandRegion As FreehandRegionContour)
             MyBase.New()
             Points.Clear()
-            Points.AddRange(FreehandRegion.Points)
+            Points.AddRange(FreehandRegion.Points.ConvertAll(Function(p) New PointContour(p)))
         End Sub
         Public Overrides Sub Move(ByVal dx As Single, ByVal dy As Single)
             If Points.Count > 0 Then

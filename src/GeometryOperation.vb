@@ -101,7 +101,7 @@ Public Class RAngle
             r(2) = 0
         Else
             r(1) = Math.Asin(2 * q.W * q.Y - 2 * q.X * q.Z)
-            r(0) = Math.Atan2(2 * q.W * q.Z - 2 * q.X * q.Y, 1 - 2 * q.X * q.X - 2 * q.Z * q.Z)
+            r(0) = Math.Atan2(2 * q.W * q.Z + 2 * q.X * q.Y, 1 - 2 * q.Y * q.Y - 2 * q.Z * q.Z)
             r(2) = Math.Atan2((2 * q.W * q.X + 2 * q.Y * q.Z) / Math.Cos(r(1)), (1 - 2 * q.X ^ 2 - 2 * q.Y ^ 2) / Math.Cos(r(1)))
         End If
         ' Keeps the Z angle within 0 to 2π.
@@ -129,6 +129,11 @@ Public Class RAngle
         ' The 4x4 trace includes the homogeneous 1, so one extra 1 is subtracted before the usual
         ' (trace - 1) / 2.
         angle = Acos((q.Trace() - 1 - 1) / 2)
+        ' At 180° the skew part vanishes; the axis is then the column of R + I with the largest diagonal.
+        If axis.Length < 0.000001 AndAlso angle > PI / 2 Then
+            Dim k = If(q(0, 0) >= q(1, 1) AndAlso q(0, 0) >= q(2, 2), 0, If(q(1, 1) >= q(2, 2), 1, 2))
+            axis = New Vector3D(q(0, k) + If(k = 0, 1, 0), q(1, k) + If(k = 1, 1, 0), q(2, k) + If(k = 2, 1, 0))
+        End If
     End Sub
     Public Shared Function TransformFunc(point As XYZABC, offsetLen As Double) As Transform3DGroup
         Dim vect3d = New Vector3D()

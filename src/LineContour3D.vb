@@ -64,8 +64,8 @@ Public NotInheritable Class LineContour3D
         Thickness = Overlay3D.LineSize
         Color = BaseColor.Color
 
-        Me.Start.Fill = BaseColor
-        Me.End.Fill = BaseColor
+        start.Fill = BaseColor
+        [End].Fill = BaseColor
 
         Me.Start = start
         Me.End = [End]
@@ -97,10 +97,10 @@ Public NotInheritable Class LineContour3D
         Start.Fill = Line.BaseColor
         [End].Fill = Line.BaseColor
 
-        ' The copy takes the source line's end point objects themselves and subscribes to their
-        ' change events, so both lines share those points.
-        Start = Line.Start
-        [End] = Line.End
+        ' The copy gets its own end points at the source's positions, since a point can be the
+        ' child of one line only.
+        Start = New PointContour3D(Line.Start.Point.Position) With {.Fill = Line.BaseColor}
+        [End] = New PointContour3D(Line.End.Point.Position) With {.Fill = Line.BaseColor}
 
         Points.Clear()
         Points.Add(Start.Point.Position)

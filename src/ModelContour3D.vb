@@ -26,7 +26,7 @@ Public Class ModelContour3D
     ''' Only Content is cloned. Transform is not copied, so the copy starts at the origin.
     ''' </summary>
     Public Sub New(ByVal Model As ModelContour3D)
-        Me.Content = Model.Content.Clone
+        Me.Content = Model.Content?.Clone
     End Sub
     Public Sub New()
         MyBase.New()

@@ -19,7 +19,7 @@ Public NotInheritable Class PolygonContour : Inherits ClosedContour
 
     Public Sub New(Polygon As PolygonContour)
         Points.Clear()
-        Points.AddRange(Polygon.Points)
+        Points.AddRange(Polygon.Points.ConvertAll(Function(p) New PointContour(p)))
     End Sub
 #End Region
 

@@ -24,7 +24,7 @@ Public NotInheritable Class PolylineContour : Inherits OpenContour
 
     Public Sub New(Polyline As PolylineContour)
         Points.Clear()
-        Points.AddRange(Polyline.Points)
+        Points.AddRange(Polyline.Points.ConvertAll(Function(p) New PointContour(p)))
     End Sub
 #End Region
 

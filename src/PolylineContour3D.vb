@@ -61,9 +61,8 @@ Public NotInheritable Class PolylineContour3D
         KeyPoints.Clear()
         If Polyline.KeyPoints.Count > 0 Then
             For i As Integer = 0 To Polyline.KeyPoints.Count - 1
-                ' The same PointContour3D objects are added, not copies, so moving a point here
-                ' also moves it in the source polyline.
-                KeyPoints.Add(Polyline.KeyPoints(i))
+                ' Copies are added, since a point can be the child of one polyline only.
+                KeyPoints.Add(New PointContour3D(Polyline.KeyPoints(i).Point.Position))
             Next
         End If
 
@@ -111,7 +110,7 @@ Public NotInheritable Class PolylineContour3D
     Private MyIsMove As Boolean
     ''' <summary>
     ''' While moving, key points are shown and direction arrows are hidden. On leaving move mode the
-    ''' previous arrow state comes back, but points are hidden whatever ShowPoint says.
+    ''' previous arrow state comes back, and points are shown again only if ShowPoint is True.
     ''' </summary>
     Public Property IsMove As Boolean
         Friend Set(value As Boolean)
@@ -132,7 +131,7 @@ Public NotInheritable Class PolylineContour3D
                     End If
                     If KeyPoints.Count > 0 Then
                         For i = 0 To KeyPoints.Count - 1
-                            CType(KeyPoints(i), MeshElement3D).Visible = False
+                            CType(KeyPoints(i), MeshElement3D).Visible = ShowPoint
                         Next
                     End If
                 End If

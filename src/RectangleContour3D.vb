@@ -88,22 +88,22 @@ Namespace Vision
     ''' </summary>
     Public ReadOnly Property Left As Single
         Get
-            Return MyBase.Center.X - MyBase.Width / 2.0
+            Return MyBase.Center.X - MyBase.Length / 2.0
         End Get
     End Property
     Public ReadOnly Property Right As Single
         Get
-            Return MyBase.Center.X + MyBase.Width / 2.0
+            Return MyBase.Center.X + MyBase.Length / 2.0
         End Get
     End Property
     Public ReadOnly Property Top As Single
         Get
-            Return MyBase.Center.Y - MyBase.Height / 2.0
+            Return MyBase.Center.Y - MyBase.Width / 2.0
         End Get
     End Property
     Public ReadOnly Property Bottom As Single
         Get
-            Return MyBase.Center.Y + MyBase.Height / 2.0
+            Return MyBase.Center.Y + MyBase.Width / 2.0
         End Get
     End Property
     Public Function IsInViewport(Viewport As View3D) As Boolean Implements Shape3D.IsInViewport

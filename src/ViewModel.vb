@@ -23,7 +23,7 @@ Public Class ViewModel
     ''' <summary> Selects the given visual. </summary>
     ''' <param name="visual"> The visual to select. </param>
     Public Sub [Select](visual As Windows.Media.Media3D.Visual3D)
-        Me.selectedObject = visual
+        Me.Selected = visual
     End Sub
 
     ''' <summary> Initializes a new instance of the viewModel class. </summary>

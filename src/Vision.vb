@@ -103,6 +103,10 @@ Public NotInheritable Class Contour
                     Dim freehandLineContour__12 As FreehandLineContour = DirectCast(Me.Shape, FreehandLineContour)
                     result = Image.GetPixels(freehandLineContour__12.ConvertToRoi()).Average
                     Exit Select
+                Case TypeOf Me.Shape Is CurveContour
+                    Dim curveContour__13 As CurveContour = DirectCast(Me.Shape, CurveContour)
+                    result = Image.GetPixels(curveContour__13.ConvertToRoi()).Average
+                    Exit Select
                 ' Any shape not listed here yields black instead of failing.
                 Case Else
                     result = Rgb32Value.BlackColor

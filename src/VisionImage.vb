@@ -47,7 +47,9 @@ Public NotInheritable Class VisionImage
     ''' Releases all the resouces used by the <see cref="VisionImage"/> object.
     ''' </summary>
     Public Sub Dispose()
-        Finalize()
+        _Graphics.Dispose()
+        _image.Dispose()
+        SourceImage = Nothing
     End Sub 'Dispose
 
     ''' <summary>
@@ -528,9 +530,11 @@ Public NotInheritable Class VisionImage
     ''' </summary>
     ''' <param name="fileName">The file name to be read.To do a read of image file if image type is BMP,GIF,JPEG,PNG,TIFF format.</param>
     Public Sub ReadFile(ByVal fileName As String)
-        ' SourceImage is kept so that SetSize can redraw from it later. Image.FromFile keeps the
-        ' file open for as long as that image exists.
-        SourceImage = System.Drawing.Image.FromFile(fileName)
+        ' SourceImage is kept so that SetSize can redraw from it later. It is a copy, because
+        ' Image.FromFile keeps the file open for as long as that image exists.
+        Using fileImage As System.Drawing.Image = System.Drawing.Image.FromFile(fileName)
+            SourceImage = New Bitmap(fileImage)
+        End Using
         WidthT = SourceImage.Width
         HeightT = SourceImage.Height
 
@@ -581,7 +585,7 @@ Public NotInheritable Class VisionImage
             End If
 
             _Graphics.Clear(Color.Transparent)
-            _Graphics.DrawImage(SourceImage, 0, 0)
+            _Graphics.DrawImage(SourceImage, 0, 0, Width, Height)
 
 
             OnRefreshImage()
@@ -1011,8 +1015,8 @@ Public NotInheritable Class VisionImage
                     _Vector_PixelValue = New PixelValue1D(_List_PixelValue.ToArray)
                     Return _Vector_PixelValue
 
-                Case TypeOf roi.obj Is FreehandLineContour
-                    Dim freehand As FreehandLineContour = CType(roi.obj, FreehandLineContour)
+                Case TypeOf roi.obj Is FreehandLineContour, TypeOf roi.obj Is CurveContour
+                    Dim freehand As OpenClosedContour = CType(roi.obj, OpenClosedContour)
                     Dim _List_PixelValue As New List(Of Rgb32Value)
                     Dim _Vector_PixelValue As PixelValue1D
                     For i As Integer = 1 To freehand.Points.Count - 1
@@ -1189,18 +1193,18 @@ Public NotInheritable Class VisionImage
     End Sub
     Public Sub WriteFile(ByVal fileName As String)
         If _image IsNot Nothing Then
-            Dim _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
-            ' Without a format argument, the file format is not taken from the file name's
-            ' extension.
-            _ImageT.Save(fileName)
-            _ImageT.Dispose()
+            Using _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
+                ' Without a format argument, the file format is not taken from the file name's
+                ' extension.
+                _ImageT.Save(fileName)
+            End Using
         End If
     End Sub
     Public Sub WriteFile(ByVal fileName As String, ByVal format As Imaging.ImageFormat)
         If _image IsNot Nothing Then
-            Dim _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
-            _ImageT.Save(fileName, format)
-            _ImageT.Dispose()
+            Using _ImageT As System.Drawing.Image = _image.Clone(New Rectangle(0, 0, Width, Height), _image.PixelFormat)
+                _ImageT.Save(fileName, format)
+            End Using
         End If
     End Sub
 End Class

@@ -117,6 +117,7 @@ Public Class OverlayTests
         Dim line = (New Contour(New LineContour(P(0, 5), P(40, 5))))(image)
         Assert.True(line = New Rgb32Value(Color.FromArgb(150, 50, 0)))
         Assert.True(line.ComplementaryColor = New Rgb32Value(Color.FromArgb(105, 205, 255)))
+        Assert.True((New Contour(New CurveContour({P(0, 5), P(40, 5)})))(image) = line)
         ' 177 of the oval's 360 samples fall left of x 19.5: (177 * 200 + 183 * 100) / 360 = 149; no blue.
         Assert.True((New Contour(New OvalContour(20, 20, 30, 30)))(image) = New Rgb32Value(Color.FromArgb(149, 50, 0)))
     End Sub

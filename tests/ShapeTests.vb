@@ -62,6 +62,14 @@ Public Class ShapeTests
         AssertPoint(3, 4, arc1Copy.MidPoint)
         Dim point = DirectCast(New PointContour(1, 2, PointContour.PointSymbolType.Pixel).Clone(), PointContour)
         Assert.Equal(PointContour.PointSymbolType.Pixel, point.symbol)
+        Dim pair = Function() {New PointContour(1, 2), New PointContour(3, 4)}
+        For Each pointsShape As OpenClosedContour In {New PolylineContour(pair()), New PolygonContour(pair()), New CurveContour(pair()),
+                New FreehandRegionContour(pair()), New FreehandLineContour(pair())}
+            Dim pointsCopy = DirectCast(pointsShape.Clone(), OpenClosedContour)
+            pointsCopy.Move(5, 5)
+            AssertPoint(3, 4, pointsShape.Points(1))
+            AssertPoint(8, 9, pointsCopy.Points(1))
+        Next
         Dim rotated = DirectCast(New RotatedRectangleContour(New PointContour(1, 2), 3, 4, 30).Clone(), RotatedRectangleContour)
         Assert.Equal({1.0F, 2.0F, 3.0F, 4.0F, 30.0F}, {rotated.Center.X, rotated.Center.Y, rotated.Width, rotated.Height, rotated.Angle})
 

@@ -139,5 +139,6 @@ Public Class VisionImageTests
         Assert.Equal(Color.Red.ToArgb(), Argb(image, 1, 1))
         Assert.Equal(2.0F, image.MaskOffset.X)
         copy.Dispose()
+        Assert.Throws(Of ArgumentException)(Function() copy._image.Width)
     End Sub
 End Class
