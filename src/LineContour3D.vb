@@ -94,13 +94,13 @@ Public NotInheritable Class LineContour3D
         Thickness = Line.Thickness
         Color = Line.Color
 
-        Start.Fill = Line.BaseColor
-        [End].Fill = Line.BaseColor
-
         ' The copy gets its own end points at the source's positions, since a point can be the
         ' child of one line only.
-        Start = New PointContour3D(Line.Start.Point.Position) With {.Fill = Line.BaseColor}
-        [End] = New PointContour3D(Line.End.Point.Position) With {.Fill = Line.BaseColor}
+        Start = New PointContour3D(Line.Start.Point.Position)
+        [End] = New PointContour3D(Line.End.Point.Position)
+
+        Start.Fill = Line.BaseColor
+        [End].Fill = Line.BaseColor
 
         Points.Clear()
         Points.Add(Start.Point.Position)
