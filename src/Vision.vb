@@ -56,61 +56,34 @@ Public NotInheritable Class Contour
 			' is turned into an Roi and its pixels are averaged.
 			Select Case True
 				Case TypeOf Me.Shape Is PointContour
-					Dim pointContour__1 As PointContour = DirectCast(Me.Shape, PointContour)
-					result = Image.GetPixel(pointContour__1).Color
-					Exit Select
+					result = Image.GetPixel(DirectCast(Me.Shape, PointContour)).Color
                 Case TypeOf Me.Shape Is LineContour
-                    Dim lineContour__2 As LineContour = DirectCast(Me.Shape, LineContour)
-                    result = Image.GetLinePixels(lineContour__2).Average
-                    Exit Select
+                    result = Image.GetLinePixels(DirectCast(Me.Shape, LineContour)).Average
                 Case TypeOf Me.Shape Is PolylineContour
-                    Dim polylineContour__3 As PolylineContour = DirectCast(Me.Shape, PolylineContour)
-                    result = Image.GetPixels(polylineContour__3.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is PolygonContour
-                    Dim polygonContour__4 As PolygonContour = DirectCast(Me.Shape, PolygonContour)
-                    result = Image.GetPixels(polygonContour__4.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is RectangleContour
-                    Dim rectangleContour__5 As RectangleContour = DirectCast(Me.Shape, RectangleContour)
-                    result = Image.GetPixels(rectangleContour__5.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is RotatedRectangleContour
-                    Dim rotatedRectangleContour__6 As RotatedRectangleContour = DirectCast(Me.Shape, RotatedRectangleContour)
-                    result = Image.GetPixels(rotatedRectangleContour__6.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is ArcContour
-                    Dim arcContour__7 As ArcContour = DirectCast(Me.Shape, ArcContour)
-                    result = Image.GetPixels(arcContour__7.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is Arc1Contour
-                    Dim arc1Contour__8 As Arc1Contour = DirectCast(Me.Shape, Arc1Contour)
-                    result = Image.GetPixels(arc1Contour__8.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is OvalContour
-                    Dim ovalContour__9 As OvalContour = DirectCast(Me.Shape, OvalContour)
-                    result = Image.GetPixels(ovalContour__9.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is AnnulusContour
-                    Dim annulusContour__10 As AnnulusContour = DirectCast(Me.Shape, AnnulusContour)
-                    result = Image.GetPixels(annulusContour__10.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is FreehandRegionContour
-                    Dim freehandRegionContour__11 As FreehandRegionContour = DirectCast(Me.Shape, FreehandRegionContour)
-                    result = Image.GetPixels(freehandRegionContour__11.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is FreehandLineContour
-                    Dim freehandLineContour__12 As FreehandLineContour = DirectCast(Me.Shape, FreehandLineContour)
-                    result = Image.GetPixels(freehandLineContour__12.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 Case TypeOf Me.Shape Is CurveContour
-                    Dim curveContour__13 As CurveContour = DirectCast(Me.Shape, CurveContour)
-                    result = Image.GetPixels(curveContour__13.ConvertToRoi()).Average
-                    Exit Select
+                    result = Image.GetPixels(Me.Shape.ConvertToRoi()).Average
                 ' Any shape not listed here yields black instead of failing.
                 Case Else
                     result = Rgb32Value.BlackColor
-                    Exit Select
 			End Select
 
 			Return result
@@ -220,8 +193,7 @@ Public Class Roi
     ''' </summary>
     Public Sub New(shape As Shape)
         Item = New List(Of Contour)
-        Dim buf As New Contour(shape)
-        Item.Add(buf)
+        Item.Add(New Contour(shape))
         Me.obj = Item(0).Shape
     End Sub
 
