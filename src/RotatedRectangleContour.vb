@@ -238,8 +238,8 @@ Public NotInheritable Class RotatedRectangleContour
             View.Roi.InitPoint.Y = Y
             ' The constructor copies only X and Y, so later writes to InitPoint do not move this
             ' shape.
-            Dim Circle As New RotatedRectangleContour(View.Roi.InitPoint, 0, 0, 0)
-            View.Roi.Add(Circle)
+            Dim Rectangle As New RotatedRectangleContour(View.Roi.InitPoint, 0, 0, 0)
+            View.Roi.Add(Rectangle)
             View.Roi.Item(View.Roi.Count - 1).EditObj.color = View.Roi.DefaultColor
             View.Roi.Item(View.Roi.Count - 1).IsAdding = True
             ' The collection-level flag stops a second press from starting another shape until
@@ -327,11 +327,10 @@ Public NotInheritable Class RotatedRectangleContour
         End If
     End Sub
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim temp As Boolean = True
         ' Only the first item still being added is resized. The loop exits at that item even if it
         ' is a different shape type.
         For i = 0 To View.Roi.Count - 1
-            If temp = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type = Contour.ContourType.RotatedRectangle Then
                     Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                     ' New shapes start at Angle 0, so the cosine is 1 and the width is the
@@ -360,177 +359,169 @@ Public NotInheritable Class RotatedRectangleContour
     End Sub
 
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
-        Dim temp As Boolean = True
-        Dim LocCk As Boolean = False
-        Dim LocCd As Boolean = False
-        Dim LocX As Boolean
-        Dim Side As Integer = View.Roi.Item(i).EditObj.PosNum
-        Select Case Side
+        Dim widthCrossed As Boolean = False
+        Dim heightCrossed As Boolean = False
+        Select Case View.Roi.Item(i).EditObj.PosNum
             Case 13, 14
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 ' The mouse position is converted to image coordinates before every geometric
                 ' test.
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 ' The move uses MoveTo, so it is absolute: the center lands on the mouse point and
                 ' size and angle are kept.
-                View.Roi.Item(i).Shape.MoveTo(loc5.X, loc5.Y)
+                View.Roi.Item(i).Shape.MoveTo(mouse.X, mouse.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 1
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 ' The perpendicular distances to the two fixed edges become the new Width and
                 ' Height.
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim dist2 = GetVerticalDistance(loc5, View.Roi.InitLine1)
-                Dim Side1 As Integer = SideForPointToLine(loc5, View.Roi.InitLine)
-                Dim Side2 As Integer = SideForPointToLine(loc5, View.Roi.InitLine1)
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim dist2 = GetVerticalDistance(mouse, View.Roi.InitLine1)
+                Dim Side1 As Integer = SideForPointToLine(mouse, View.Roi.InitLine)
+                Dim Side2 As Integer = SideForPointToLine(mouse, View.Roi.InitLine1)
                 ' The sign of SideForPointToLine depends on the direction of each reference line.
                 ' Those directions come from the Start and End order fixed in Line, so changing
                 ' that order flips these tests.
-                If Side1 >= 0 Then LocCk = True
-                If Side2 <= 0 Then LocCd = True
-                LocX = True
-                ' LocX is always True, so this is a Select Case True chain. The first Case whose
-                ' condition is True runs. The both-crossed test must stay first, or a double
-                ' crossing would be caught by a single-crossing case.
-                Select Case LocX
+                If Side1 >= 0 Then widthCrossed = True
+                If Side2 <= 0 Then heightCrossed = True
+                ' The first Case whose condition is True runs. The both-crossed test must stay
+                ' first, or a double crossing would be caught by a single-crossing case.
+                Select Case True
                     ' When the mouse crosses a fixed edge, the dragged handle code is switched and
                     ' the sub returns without resizing. The next move then runs under the new
                     ' handle code.
-                    Case LocCk AndAlso LocCd
+                    Case widthCrossed AndAlso heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
                         Exit Sub
-                    Case LocCk
+                    Case widthCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
                         Exit Sub
-                    Case LocCd
+                    Case heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
                         Exit Sub
                     Case Else
                 End Select
                 Rectangle.Width = dist1
                 Rectangle.Height = dist2
-                Dim loc6 = Rectangle.Height / 2
-                Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
-                ' If the mouse sits on the fixed corner, both distances are zero, Dis2 is zero,
-                ' and loc6 / Dis2 is 0/0, which gives NaN.
-                Dim startangle1 = Math.Asin(loc6 / Dis2) + Math.PI
-                Dim MovePoint1 As New PointF
+                Dim halfSide = Rectangle.Height / 2
+                Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                ' If the mouse sits on the fixed corner, both distances are zero, halfDiagonal is
+                ' zero, and halfSide / halfDiagonal is 0/0, which gives NaN.
+                Dim centerAngle = Math.Asin(halfSide / halfDiagonal) + Math.PI
+                Dim newCenter As New PointF
                 ' The center lies half a diagonal from the fixed corner, at angle pi +
                 ' asin((H/2)/half-diagonal) in the unrotated frame, and is then turned by Angle.
                 ' For example, W = 80 and H = 60 give a half-diagonal of 50 and asin(0.6) =
                 ' 0.6435, so the angle is 3.785 rad. At Angle 0 the offset is (-40, -30), up and
                 ' left of the fixed RightDown corner.
-                MovePoint1.X = View.Roi.InitPoint.X + (Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                MovePoint1.Y = View.Roi.InitPoint.Y + (Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                newCenter.X = View.Roi.InitPoint.X + (halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 2
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim dist2 = GetVerticalDistance(loc5, View.Roi.InitLine1)
-                Dim Side1 As Integer = SideForPointToLine(loc5, View.Roi.InitLine)
-                Dim Side2 As Integer = SideForPointToLine(loc5, View.Roi.InitLine1)
-                If Side1 <= 0 Then LocCk = True
-                If Side2 <= 0 Then LocCd = True
-                LocX = True
-                Select Case LocX
-                    Case LocCk AndAlso LocCd
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim dist2 = GetVerticalDistance(mouse, View.Roi.InitLine1)
+                Dim Side1 As Integer = SideForPointToLine(mouse, View.Roi.InitLine)
+                Dim Side2 As Integer = SideForPointToLine(mouse, View.Roi.InitLine1)
+                If Side1 <= 0 Then widthCrossed = True
+                If Side2 <= 0 Then heightCrossed = True
+                Select Case True
+                    Case widthCrossed AndAlso heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
                         Exit Sub
-                    Case LocCk
+                    Case widthCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
                         Exit Sub
-                    Case LocCd
+                    Case heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
                         Exit Sub
                     Case Else
                 End Select
                 Rectangle.Width = dist1
                 Rectangle.Height = dist2
-                Dim loc6 = Rectangle.Height / 2
-                Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                Dim halfSide = Rectangle.Height / 2
+                Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                 ' The fixed corner is LeftDown, so the center is up and to the right. The vector
-                ' (W/2, -H/2) has angle 2*pi - asin((H/2)/Dis2).
-                Dim startangle1 = Math.PI * 2 - Math.Asin(loc6 / Dis2)
-                Dim MovePoint1 As New PointF
-                MovePoint1.X = View.Roi.InitPoint.X + (Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                MovePoint1.Y = View.Roi.InitPoint.Y + (Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                ' (W/2, -H/2) has angle 2*pi - asin((H/2)/halfDiagonal).
+                Dim centerAngle = Math.PI * 2 - Math.Asin(halfSide / halfDiagonal)
+                Dim newCenter As New PointF
+                newCenter.X = View.Roi.InitPoint.X + (halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 3
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim dist2 = GetVerticalDistance(loc5, View.Roi.InitLine1)
-                Dim Side1 As Integer = SideForPointToLine(loc5, View.Roi.InitLine)
-                Dim Side2 As Integer = SideForPointToLine(loc5, View.Roi.InitLine1)
-                If Side1 <= 0 Then LocCk = True
-                If Side2 >= 0 Then LocCd = True
-                LocX = True
-                Select Case LocX
-                    Case LocCk AndAlso LocCd
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim dist2 = GetVerticalDistance(mouse, View.Roi.InitLine1)
+                Dim Side1 As Integer = SideForPointToLine(mouse, View.Roi.InitLine)
+                Dim Side2 As Integer = SideForPointToLine(mouse, View.Roi.InitLine1)
+                If Side1 <= 0 Then widthCrossed = True
+                If Side2 >= 0 Then heightCrossed = True
+                Select Case True
+                    Case widthCrossed AndAlso heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
                         Exit Sub
-                    Case LocCk
+                    Case widthCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
                         Exit Sub
-                    Case LocCd
+                    Case heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
                         Exit Sub
                     Case Else
                 End Select
                 Rectangle.Width = dist1
                 Rectangle.Height = dist2
-                Dim loc6 = Rectangle.Height / 2
-                Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                Dim halfSide = Rectangle.Height / 2
+                Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                 ' The fixed corner is LeftUp, so the center is down and to the right. The vector
-                ' (W/2, H/2) has angle asin((H/2)/Dis2).
-                Dim startangle1 = Math.Asin(loc6 / Dis2)
-                Dim MovePoint1 As New PointF
-                MovePoint1.X = View.Roi.InitPoint.X + (Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                MovePoint1.Y = View.Roi.InitPoint.Y + (Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                ' (W/2, H/2) has angle asin((H/2)/halfDiagonal).
+                Dim centerAngle = Math.Asin(halfSide / halfDiagonal)
+                Dim newCenter As New PointF
+                newCenter.X = View.Roi.InitPoint.X + (halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 4
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim dist2 = GetVerticalDistance(loc5, View.Roi.InitLine1)
-                Dim Side1 As Integer = SideForPointToLine(loc5, View.Roi.InitLine)
-                Dim Side2 As Integer = SideForPointToLine(loc5, View.Roi.InitLine1)
-                If Side1 > 0 Then LocCk = True
-                If Side2 > 0 Then LocCd = True
-                LocX = True
-                Select Case LocX
-                    Case LocCk AndAlso LocCd
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim dist2 = GetVerticalDistance(mouse, View.Roi.InitLine1)
+                Dim Side1 As Integer = SideForPointToLine(mouse, View.Roi.InitLine)
+                Dim Side2 As Integer = SideForPointToLine(mouse, View.Roi.InitLine1)
+                If Side1 > 0 Then widthCrossed = True
+                If Side2 > 0 Then heightCrossed = True
+                Select Case True
+                    Case widthCrossed AndAlso heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
                         Exit Sub
-                    Case LocCk
+                    Case widthCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
                         Exit Sub
-                    Case LocCd
+                    Case heightCrossed
                         View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
                         Exit Sub
                     Case Else
                 End Select
                 Rectangle.Width = dist1
                 Rectangle.Height = dist2
-                Dim loc6 = Rectangle.Height / 2
-                Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                Dim halfSide = Rectangle.Height / 2
+                Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                 ' The fixed corner is RightUp, so the center is down and to the left. The vector
-                ' (-W/2, H/2) has angle pi - asin((H/2)/Dis2).
-                Dim startangle1 = Math.PI - Math.Asin(loc6 / Dis2)
-                Dim MovePoint1 As New PointF
-                MovePoint1.X = View.Roi.InitPoint.X + (Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                MovePoint1.Y = View.Roi.InitPoint.Y + (Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                ' (-W/2, H/2) has angle pi - asin((H/2)/halfDiagonal).
+                Dim centerAngle = Math.PI - Math.Asin(halfSide / halfDiagonal)
+                Dim newCenter As New PointF
+                newCenter.X = View.Roi.InitPoint.X + (halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 5
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim locVector As New PointContour With {.X = loc5.X - Rectangle.Center.X, .Y = loc5.Y - Rectangle.Center.Y}
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 ' The rotation handles sit on the shape axes. WidthRight is at 0 degrees,
                 ' WidthLeft at 180, HeightUp at 270 and HeightDown at 90, so each case adds its
                 ' own offset to make the grabbed handle follow the mouse. Overlay.Angle is treated
@@ -539,123 +530,122 @@ Public NotInheritable Class RotatedRectangleContour
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 6
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim locVector As New PointContour With {.X = loc5.X - Rectangle.Center.X, .Y = loc5.Y - Rectangle.Center.Y}
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 ' VB Mod keeps the sign of the left operand, so a negative direction stays
                 ' negative instead of wrapping into 0 to 360.
                 Rectangle.Angle = (Overlay.Angle(locVector) * (180 / Math.PI) Mod 360)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 7
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim locVector As New PointContour With {.X = loc5.X - Rectangle.Center.X, .Y = loc5.Y - Rectangle.Center.Y}
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 Rectangle.Angle = ((Overlay.Angle(locVector) * (180 / Math.PI)) + 90) Mod 360
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 8
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim locVector As New PointContour With {.X = loc5.X - Rectangle.Center.X, .Y = loc5.Y - Rectangle.Center.Y}
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 Rectangle.Angle = ((Overlay.Angle(locVector) * (180 / Math.PI)) + 270) Mod 360
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 9
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim Side1 = SideForPointToLine(loc5, View.Roi.InitLine)
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim Side1 = SideForPointToLine(mouse, View.Roi.InitLine)
                 ' Crossing the fixed bottom edge turns this into a bottom-edge drag (code 11). No
                 ' change event is raised on that move.
                 If Side1 <= 0 Then
-                    LocCd = True
+                    heightCrossed = True
                 Else
                     Rectangle.Height = dist1
-                    Dim loc6 = Rectangle.Width / 2
-                    Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                    Dim halfSide = Rectangle.Width / 2
+                    Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                     ' Dragging the top edge keeps the bottom edge fixed, and the center is
                     ' measured from its Start, which is LeftDown. The vector (W/2, -H/2) has angle
-                    ' 2*pi - acos((W/2)/Dis2). For example, W = 80 and H = 60 give acos(0.8) =
+                    ' 2*pi - acos((W/2)/halfDiagonal). For example, W = 80 and H = 60 give acos(0.8) =
                     ' 0.6435.
-                    Dim startangle1 = Math.PI * 2 - Math.Acos(loc6 / Dis2)
-                    Dim MovePoint1 As New PointF
-                    MovePoint1.X = View.Roi.InitLine.Start.X + Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    MovePoint1.Y = View.Roi.InitLine.Start.Y + Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                    Dim centerAngle = Math.PI * 2 - Math.Acos(halfSide / halfDiagonal)
+                    Dim newCenter As New PointF
+                    newCenter.X = View.Roi.InitLine.Start.X + halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    newCenter.Y = View.Roi.InitLine.Start.Y + halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
-                ' temp is always True, so this branch runs only when the mouse crossed the fixed
-                ' edge.
-                If temp = LocCd Then
+                ' This branch runs only when the mouse crossed the fixed edge.
+                If heightCrossed Then
                     View.Roi.Item(i).EditObj.PosNum = 11
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
             Case 11
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim Side1 = SideForPointToLine(loc5, View.Roi.InitLine)
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim Side1 = SideForPointToLine(mouse, View.Roi.InitLine)
                 If Side1 >= 0 Then
-                    LocCd = True
+                    heightCrossed = True
                 Else
                     Rectangle.Height = dist1
-                    Dim loc6 = Rectangle.Width / 2
-                    Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                    Dim halfSide = Rectangle.Width / 2
+                    Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                     ' The fixed top edge starts at LeftUp, and the center lies at (W/2, H/2) from
                     ' it.
-                    Dim startangle1 = Math.Acos(loc6 / Dis2)
-                    Dim MovePoint1 As New PointF
-                    MovePoint1.X = View.Roi.InitLine.Start.X + Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    MovePoint1.Y = View.Roi.InitLine.Start.Y + Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                    Dim centerAngle = Math.Acos(halfSide / halfDiagonal)
+                    Dim newCenter As New PointF
+                    newCenter.X = View.Roi.InitLine.Start.X + halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    newCenter.Y = View.Roi.InitLine.Start.Y + halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
-                If temp = LocCd Then
+                If heightCrossed Then
                     View.Roi.Item(i).EditObj.PosNum = 9
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
             Case 12
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim Side1 = SideForPointToLine(loc5, View.Roi.InitLine)
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim Side1 = SideForPointToLine(mouse, View.Roi.InitLine)
                 If Side1 >= 0 Then
-                    LocCk = True
+                    widthCrossed = True
                 Else
                     Rectangle.Width = dist1
-                    Dim loc6 = Rectangle.Height / 2
-                    Dim Dis2 = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
+                    Dim halfSide = Rectangle.Height / 2
+                    Dim halfDiagonal = Math.Sqrt((Rectangle.Width ^ 2) + (Rectangle.Height ^ 2)) / 2
                     ' Dragging the left edge keeps the right edge fixed, and the center is
                     ' measured from its End, which is RightDown. The vector (-W/2, -H/2) has angle
-                    ' pi + asin((H/2)/Dis2).
-                    Dim startangle1 = Math.Asin(loc6 / Dis2) + Math.PI
-                    Dim MovePoint1 As New PointF
-                    MovePoint1.X = View.Roi.InitLine.End.X + Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    MovePoint1.Y = View.Roi.InitLine.End.Y + Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI))
-                    View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                    ' pi + asin((H/2)/halfDiagonal).
+                    Dim centerAngle = Math.Asin(halfSide / halfDiagonal) + Math.PI
+                    Dim newCenter As New PointF
+                    newCenter.X = View.Roi.InitLine.End.X + halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    newCenter.Y = View.Roi.InitLine.End.Y + halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI))
+                    View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
-                If temp = LocCk Then
+                If widthCrossed Then
                     View.Roi.Item(i).EditObj.PosNum = 10
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
             Case 10
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
-                Dim loc5 = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                Dim dist1 = GetVerticalDistance(loc5, View.Roi.InitLine)
-                Dim Side1 = SideForPointToLine(loc5, View.Roi.InitLine)
+                Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
+                Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
+                Dim Side1 = SideForPointToLine(mouse, View.Roi.InitLine)
                 If Side1 <= 0 Then
-                    LocCk = True
+                    widthCrossed = True
                 Else
                     Rectangle.Width = dist1
-                    Dim loc6 = Rectangle.Height / 2
-                    Dim Dis2 = Math.Sqrt(Rectangle.Width ^ 2 + Rectangle.Height ^ 2) / 2
+                    Dim halfSide = Rectangle.Height / 2
+                    Dim halfDiagonal = Math.Sqrt(Rectangle.Width ^ 2 + Rectangle.Height ^ 2) / 2
                     ' The fixed left edge starts at LeftUp, and the center lies at (W/2, H/2) from
                     ' it.
-                    Dim startangle1 = Math.Asin(loc6 / Dis2)
-                    Dim MovePoint1 As New PointF
-                    MovePoint1.X = View.Roi.InitLine.Start.X + (Dis2 * Math.Cos(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                    MovePoint1.Y = View.Roi.InitLine.Start.Y + (Dis2 * Math.Sin(startangle1 + Rectangle.Angle / (180 / Math.PI)))
-                    View.Roi.Item(i).Shape.MoveTo(MovePoint1.X, MovePoint1.Y)
+                    Dim centerAngle = Math.Asin(halfSide / halfDiagonal)
+                    Dim newCenter As New PointF
+                    newCenter.X = View.Roi.InitLine.Start.X + (halfDiagonal * Math.Cos(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                    newCenter.Y = View.Roi.InitLine.Start.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
+                    View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
-                If temp = LocCk Then
+                If widthCrossed Then
                     View.Roi.Item(i).EditObj.PosNum = 12
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
@@ -663,12 +653,11 @@ Public NotInheritable Class RotatedRectangleContour
         End Select
     End Sub
     Friend Shared Function CheckEx(View As ImageViewer, ByVal i As Integer, ByVal Point As PointContour, ByRef OnRefresh As Boolean) As Boolean
-        Dim Circle = DirectCast(View.Roi.Item(i).Shape, RotatedRectangleContour)
+        Dim Rectangle = DirectCast(View.Roi.Item(i).Shape, RotatedRectangleContour)
         ' CheckDistance decides which handle, if any, is under the point. A code with no matching
         ' case leaves the color and cursor unchanged.
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
-        Dim Side As Integer = View.Roi.Item(i).EditObj.PosNum
-        Select Case Side
+        Select Case View.Roi.Item(i).EditObj.PosNum
             Case 1
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
@@ -688,7 +677,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 5
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 ' The cursor is chosen in 45-degree bands centred on multiples of 45. A value on a
                 ' band boundary takes the first branch that matches. For example, Angle 30 falls
                 ' in 22.5 to 67.5. Angles below zero match no band and leave the cursor unchanged.
@@ -704,7 +693,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 6
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
@@ -717,7 +706,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 7
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 ' Handles on the height axis move across it, so their cursors are turned 90
                 ' degrees from those of the width-axis handles.
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -732,7 +721,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 8
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
@@ -749,7 +738,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 9
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
@@ -762,7 +751,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 10
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
@@ -775,7 +764,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 11
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeNS
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
@@ -788,7 +777,7 @@ Public NotInheritable Class RotatedRectangleContour
                 OnRefresh = True
             Case 12
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
-                Dim Angle = Circle.Angle Mod 360
+                Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
                     View.Panel1.Cursor = Cursors.SizeWE
                 ElseIf (Angle >= 22.5 AndAlso Angle <= 22.5 * 3) OrElse (Angle >= 22.5 * 9 AndAlso Angle <= 22.5 * 11) Then
