@@ -98,7 +98,7 @@ Namespace Vision
 
         Default Public ReadOnly Property Line(Type As PosType) As LineContour
             Get
-                Dim tmp As New LineContour
+                Dim result As New LineContour
                 ' Only StartLine and EndLine fill in the line. Any other PosType returns the newly
                 ' created LineContour unchanged.
                 Select Case Type
@@ -107,17 +107,17 @@ Namespace Vision
                         ' downward, so a positive angle runs clockwise on screen. For example,
                         ' centre (0,0), InnerRadius 50 and StartAngle 90 put the start point at
                         ' (0,50), straight below the centre.
-                        tmp.Start.X = CSng(Me.Center.X + Me.InnerRadius * Math.Cos(Me.StartAngle / (180 / Math.PI)))
-                        tmp.Start.Y = CSng(Me.Center.Y + Me.InnerRadius * Math.Sin(Me.StartAngle / (180 / Math.PI)))
-                        tmp.End.X = CSng(Me.Center.X + Me.OuterRadius * Math.Cos(Me.StartAngle / (180 / Math.PI)))
-                        tmp.End.Y = CSng(Me.Center.Y + Me.OuterRadius * Math.Sin(Me.StartAngle / (180 / Math.PI)))
+                        result.Start.X = CSng(Me.Center.X + Me.InnerRadius * Math.Cos(Me.StartAngle / (180 / Math.PI)))
+                        result.Start.Y = CSng(Me.Center.Y + Me.InnerRadius * Math.Sin(Me.StartAngle / (180 / Math.PI)))
+                        result.End.X = CSng(Me.Center.X + Me.OuterRadius * Math.Cos(Me.StartAngle / (180 / Math.PI)))
+                        result.End.Y = CSng(Me.Center.Y + Me.OuterRadius * Math.Sin(Me.StartAngle / (180 / Math.PI)))
                     Case PosType.EndLine
-                        tmp.Start.X = CSng(Me.Center.X + Me.InnerRadius * Math.Cos(Me.EndAngle / (180 / Math.PI)))
-                        tmp.Start.Y = CSng(Me.Center.Y + Me.InnerRadius * Math.Sin(Me.EndAngle / (180 / Math.PI)))
-                        tmp.End.X = CSng(Me.Center.X + Me.OuterRadius * Math.Cos(Me.EndAngle / (180 / Math.PI)))
-                        tmp.End.Y = CSng(Me.Center.Y + Me.OuterRadius * Math.Sin(Me.EndAngle / (180 / Math.PI)))
+                        result.Start.X = CSng(Me.Center.X + Me.InnerRadius * Math.Cos(Me.EndAngle / (180 / Math.PI)))
+                        result.Start.Y = CSng(Me.Center.Y + Me.InnerRadius * Math.Sin(Me.EndAngle / (180 / Math.PI)))
+                        result.End.X = CSng(Me.Center.X + Me.OuterRadius * Math.Cos(Me.EndAngle / (180 / Math.PI)))
+                        result.End.Y = CSng(Me.Center.Y + Me.OuterRadius * Math.Sin(Me.EndAngle / (180 / Math.PI)))
                 End Select
-                Return tmp
+                Return result
             End Get
         End Property
 
@@ -144,8 +144,8 @@ Namespace Vision
             ' CInt rounds to the nearest integer, so the press point lands on a whole image pixel.
             Dim PosX As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
             Dim PosY As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
-            View.Roi.InitPoint.X = CSng(PosX)
-            View.Roi.InitPoint.Y = CSng(PosY)
+            View.Roi.InitPoint.X = PosX
+            View.Roi.InitPoint.Y = PosY
             ' The new annulus starts with both radii at 0 and only gets a size from MouseMove
             ' while the button is held.
             Dim c As New AnnulusContour(View.Roi.InitPoint, 0, 0)
@@ -222,11 +222,10 @@ Namespace Vision
         End Sub
 
         Friend Shared Sub MouseMove(View As ImageViewer)
-            Dim b As Boolean = True
             For j = 0 To View.Roi.Count - 1
                 ' Only the first item with IsAdding set is looked at. The loop stops there even if
                 ' that item is not an annulus.
-                If b = View.Roi.Item(j).IsAdding Then
+                If View.Roi.Item(j).IsAdding Then
                     If View.Roi.Item(j).Type = Contour.ContourType.Annulus Then
                         Dim annulusObj As AnnulusContour = View.Roi.Item(j).EditObj.obj
                         Dim p2 As PointContour = New PointContour With {

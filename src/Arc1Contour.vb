@@ -159,11 +159,10 @@ Public NotInheritable Class Arc1Contour
     End Sub
 
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim RoiAdding As Boolean = True
         ' Only the first item marked IsAdding is considered; the loop stops there whatever its
         ' type.
         For i As Integer = 0 To View.Roi.Count - 1
-            If RoiAdding = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type = Contour.ContourType.Arc1 Then
                     Dim Arc As Arc1Contour = DirectCast(View.Roi.Item(i).EditObj.obj, Arc1Contour)
                     Dim PointR As New PointContour With {

@@ -155,11 +155,10 @@ Public NotInheritable Class ArcContour
     End Sub
 
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim RoiAdding As Boolean = True
         ' Only the first item still marked IsAdding is considered; the loop stops there even if
         ' that item is not an arc.
         For i As Integer = 0 To View.Roi.Count - 1
-            If RoiAdding = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type = Contour.ContourType.Arc Then
                     Dim arc As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
                     Dim PointR As New PointContour With {
@@ -180,10 +179,10 @@ Public NotInheritable Class ArcContour
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
             Case 1
-                Dim CenterPt As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
+                Dim Arc As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
                 Dim Pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-                CenterPt.Center.X = Pt.X
-                CenterPt.Center.Y = Pt.Y
+                Arc.Center.X = Pt.X
+                Arc.Center.Y = Pt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
             Case 2
                 ' 起始点处理

@@ -104,8 +104,8 @@ Public NotInheritable Class CurveContour
                 pts(0) = New PointContour(X, Y, PointContour.PointSymbolType.Cross)
                 pts(1) = New PointContour(X, Y, PointContour.PointSymbolType.Cross)
 
-                Dim Line As New CurveContour(pts)
-                View.Roi.Add(Line)
+                Dim Curve As New CurveContour(pts)
+                View.Roi.Add(Curve)
                 View.Roi.Item(View.Roi.Count - 1).EditObj.color = View.Roi.DefaultColor
                 View.Roi.Item(View.Roi.Count - 1).IsAdding = True
                 View.Roi.IsAdding = True
@@ -113,11 +113,10 @@ Public NotInheritable Class CurveContour
         End If
     End Sub
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim RoiAdding As Boolean = True
         ' Only the first item marked IsAdding is considered; the loop stops there whatever its
         ' type.
         For i As Integer = 0 To View.Roi.Count - 1
-            If RoiAdding = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type = Contour.ContourType.Curve Then
                     Dim Curve As CurveContour = DirectCast(View.Roi.Item(i).EditObj.obj, CurveContour)
 

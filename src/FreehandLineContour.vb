@@ -87,9 +87,9 @@ Namespace Vision
             ' Converts the mouse position from control pixels to image pixels. With imgRect.X 50,
             ' mouse X 200 and Zoom 2, this gives 50 + 100 = 150. CInt rounds to the nearest
             ' integer.
-            Dim imgRectX As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
-            Dim imgRectY As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
-            Dim pt As New PointContour(imgRectX, imgRectY, PointContour.PointSymbolType.Cross)
+            Dim x As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
+            Dim y As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
+            Dim pt As New PointContour(x, y, PointContour.PointSymbolType.Cross)
             Dim freehandline As New FreehandLineContour()
             freehandline.Points.Add(pt)
             ' The new shape is the last item, and MouseUp relies on that when it ends the drawing.
@@ -111,7 +111,6 @@ Namespace Vision
         End Sub
 
         Friend Shared Sub MouseMove(ByVal View As ImageViewer)
-            Dim IsAdding As Boolean = True
             ' Only every tenth move event adds a point. The first nine calls return at once, and
             ' the tenth adds a point and resets the counter.
             View.FreehandLineNum += 1
@@ -122,7 +121,7 @@ Namespace Vision
                 For idx As Integer = 0 To View.Roi.Count - 1
                     ' Exit For stops at the first item still being added, even when that item is
                     ' not a freehand line.
-                    If IsAdding = View.Roi.Item(idx).IsAdding Then
+                    If View.Roi.Item(idx).IsAdding Then
                         If View.Roi.Item(idx).Type = Contour.ContourType.FreehandLine Then
                             Dim _freehandline As FreehandLineContour = CType(View.Roi.Item(idx).EditObj.obj, FreehandLineContour)
                             Dim pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X, View.LabelPoint.Y, PointContour.PointSymbolType.Cross))

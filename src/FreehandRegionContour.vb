@@ -85,9 +85,9 @@ Namespace Vision
 
             ' Mouse position in image pixels: imgRect offset plus control position divided by
             ' Zoom, rounded by CInt.
-            Dim imgRectX As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
-            Dim imgRectY As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
-            Dim pt As New PointContour(imgRectX, imgRectY, PointContour.PointSymbolType.Cross)
+            Dim x As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
+            Dim y As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
+            Dim pt As New PointContour(x, y, PointContour.PointSymbolType.Cross)
             Dim FreehandRegion As New FreehandRegionContour()
             FreehandRegion.Points.Add(pt)
             ' The new shape is the last item, and MouseUp relies on that to end the drawing.
@@ -111,11 +111,10 @@ Namespace Vision
         ''' therefore follows the number of events, not the distance moved.
         ''' </summary>
         Friend Shared Sub MouseMove(ByVal View As ImageViewer)
-            Dim IsAdding As Boolean = True
             For idx As Integer = 0 To View.Roi.Count - 1
                 ' Exit For stops at the first item still being added, even when it is not a
                 ' freehand region.
-                If IsAdding = View.Roi.Item(idx).IsAdding Then
+                If View.Roi.Item(idx).IsAdding Then
                     If View.Roi.Item(idx).Type = Contour.ContourType.FreehandRegion Then
                         Dim _FreehandRegion As FreehandRegionContour = CType(View.Roi.Item(idx).EditObj.obj, FreehandRegionContour)
                         Dim pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X, View.LabelPoint.Y, PointContour.PointSymbolType.Cross))

@@ -133,9 +133,9 @@ Namespace Vision
                 View.Roi.IsAdding = False
                 Return
             End If
-            Dim imgRectX As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
-            Dim imgRectY As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
-            Dim pt As New PointContour(imgRectX, imgRectY, PointContour.PointSymbolType.Cross)
+            Dim x As Integer = View.Panel1.imgRect.X + CInt(View.m_MousePos.X / View.Zoom)
+            Dim y As Integer = View.Panel1.imgRect.Y + CInt(View.m_MousePos.Y / View.Zoom)
+            Dim pt As New PointContour(x, y, PointContour.PointSymbolType.Cross)
             ' The constructor copies pt into two new points, so moving End leaves Start in place.
             ' The line starts with zero length.
             Dim line As New LineContour(pt, pt)
@@ -146,9 +146,8 @@ Namespace Vision
         End Sub
 
         Friend Shared Sub MouseMove(ByVal View As ImageViewer)
-            Dim IsAdding As Boolean = True
             For idx As Integer = 0 To View.Roi.Count - 1
-                If IsAdding = View.Roi.Item(idx).IsAdding Then
+                If View.Roi.Item(idx).IsAdding Then
                     If View.Roi.Item(idx).Type = Contour.ContourType.Line Then
                         Dim line As LineContour = CType(View.Roi.Item(idx).EditObj.obj, LineContour)
                         ' End follows MousePoint as it stands, with no ToVisionImage call as the

@@ -152,38 +152,36 @@ Public NotInheritable Class OvalContour
         End If
     End Sub
     Friend Shared Sub MouseDownSelection(View As Vision.ImageViewer, i As Integer)
-        Dim Contour As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
-        Dim PosNum As Integer
-        PosNum = View.Roi.Item(i).EditObj.PosNum
+        Dim Oval As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
         ' PosNum 1 is the centre and 6 to 9 are the Left, Right, Top and Bottom edges. Other
         ' values leave InitPoint unchanged.
-        Select Case PosNum
+        Select Case View.Roi.Item(i).EditObj.PosNum
             Case 1
-                View.Roi.InitPoint.X = Contour.Center.X
-                View.Roi.InitPoint.Y = Contour.Center.Y
+                View.Roi.InitPoint.X = Oval.Center.X
+                View.Roi.InitPoint.Y = Oval.Center.Y
             Case 6  '边界编辑-Left
-                View.Roi.InitPoint.X = Contour.Point(OvalContour.PosType.Left).X
-                View.Roi.InitPoint.Y = Contour.Point(OvalContour.PosType.Left).Y
+                View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Left).X
+                View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Left).Y
             Case 7  '边界编辑-Right
-                View.Roi.InitPoint.X = Contour.Point(OvalContour.PosType.Right).X
-                View.Roi.InitPoint.Y = Contour.Point(OvalContour.PosType.Right).Y
+                View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Right).X
+                View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Right).Y
             Case 8  '边界编辑-Top
-                View.Roi.InitPoint.X = Contour.Point(OvalContour.PosType.Top).X
-                View.Roi.InitPoint.Y = Contour.Point(OvalContour.PosType.Top).Y
+                View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Top).X
+                View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Top).Y
             Case 9  '边界编辑-Bottom
-                View.Roi.InitPoint.X = Contour.Point(OvalContour.PosType.Bottom).X
-                View.Roi.InitPoint.Y = Contour.Point(OvalContour.PosType.Bottom).Y
+                View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Bottom).X
+                View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Bottom).Y
         End Select
     End Sub
     Friend Shared Sub MouseUp(View As Vision.ImageViewer)
         If View.Image IsNot Nothing AndAlso View.Image._image IsNot Nothing AndAlso View.Panel1.ImgBuffer IsNot Nothing Then
             If View.Roi.IsAdding = True Then
                 View.Roi.Item(View.Roi.Count - 1).IsAdding = False
-                Dim Contour As OvalContour = CType(View.Roi.Item(View.Roi.Count - 1).Shape, OvalContour)
+                Dim Oval As OvalContour = CType(View.Roi.Item(View.Roi.Count - 1).Shape, OvalContour)
                 ' A click without a drag, or a drag along one axis only, leaves a zero width or
                 ' height. Such an oval is removed here, so a degenerate oval never stays in the
                 ' list.
-                If Contour.Width = 0 OrElse Contour.Height = 0 Then
+                If Oval.Width = 0 OrElse Oval.Height = 0 Then
                     View.Roi.Item.RemoveAt(View.Roi.Count - 1)
                 End If
                 View.Roi.IsAdding = False
@@ -217,9 +215,7 @@ Public NotInheritable Class OvalContour
         Next
     End Sub
     Friend Shared Sub MouseMoveSelection(View As Vision.ImageViewer, i As Integer)
-        Dim PosNum As Integer
-        PosNum = View.Roi.Item(i).EditObj.PosNum
-        Select Case PosNum
+        Select Case View.Roi.Item(i).EditObj.PosNum
             Case 1
                 Dim Oval As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
                 Dim mt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X,

@@ -101,9 +101,8 @@ Public NotInheritable Class PolygonContour : Inherits ClosedContour
     ''' changes.
     ''' </summary>
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim Value As Boolean = True
         For i As Integer = 0 To View.Roi.Count - 1
-            If Value = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type <> Contour.ContourType.Polygon Then
                     Return
                 End If

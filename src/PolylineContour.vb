@@ -105,9 +105,8 @@ Public NotInheritable Class PolylineContour : Inherits OpenContour
     ''' entry is not a polyline.
     ''' </summary>
     Friend Shared Sub MouseMove(View As ImageViewer)
-        Dim Value As Boolean = True
         For i As Integer = 0 To View.Roi.Count - 1
-            If Value = View.Roi.Item(i).IsAdding Then
+            If View.Roi.Item(i).IsAdding Then
                 If View.Roi.Item(i).Type <> Contour.ContourType.Polyline Then
                     Return
                 End If

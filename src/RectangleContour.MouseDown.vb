@@ -26,8 +26,7 @@ Partial Public NotInheritable Class RectangleContour
 	''' </summary>
 	Friend Shared Sub MouseDownSelection(View As ImageViewer, i As Integer)
 		Dim rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RectangleContour)
-		Dim posNum = View.Roi.Item(i).EditObj.PosNum
-		Select Case posNum
+		Select Case View.Roi.Item(i).EditObj.PosNum
 			Case 1
 				View.Roi.InitPoint.X = rectangle.Right
 				View.Roi.InitPoint.Y = rectangle.Bottom

@@ -6,9 +6,8 @@ Partial Public NotInheritable Class RectangleContour
 	''' For InitPoint.X=100 and cursor X=60 the width is 40 and the centre 80.
 	''' </summary>
 	Friend Shared Sub MouseMove(View As ImageViewer)
-		Dim isAdd As Boolean = True
 		For i = 0 To View.Roi.Count - 1
-			If isAdd = View.Roi.Item(i).IsAdding Then
+			If View.Roi.Item(i).IsAdding Then
 				Select Case View.Roi.Item(i).Type
 					Case Contour.ContourType.Rectangle
 						Dim rect = DirectCast(View.Roi.Item(i).EditObj.obj, RectangleContour)
@@ -38,31 +37,29 @@ Partial Public NotInheritable Class RectangleContour
 	''' so switching handles keeps the anchor valid.
 	''' </summary>
 	Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
-		Dim isTrue As Boolean = True
-		Dim isLeft As Boolean, isUp As Boolean
+		Dim widthCrossed As Boolean, heightCrossed As Boolean
 		Dim edWidth As Single, edHeight As Single
 		Dim rectangle As RectangleContour, pt As PointContour
-		Dim posNum = View.Roi.Item(i).EditObj.PosNum
-		Select Case posNum
+		Select Case View.Roi.Item(i).EditObj.PosNum
 			Case 1
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X > View.Roi.InitPoint.X Then
-					isLeft = True
+					widthCrossed = True
 				End If
 				If pt.Y > View.Roi.InitPoint.Y Then
-					isUp = True
+					heightCrossed = True
 				End If
 				' When the cursor crosses the anchor, only the handle number changes and the
 				' rectangle keeps its size for this move; the next move resizes through the new
 				' case. Equal coordinates do not switch and give zero width or height.
-				If isTrue = (isLeft AndAlso isUp) Then
+				If widthCrossed AndAlso heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 3
 				Else
-					If isTrue = isLeft Then
+					If widthCrossed Then
 						View.Roi.Item(i).EditObj.PosNum = 2
 					Else
-						If isTrue = isUp Then
+						If heightCrossed Then
 							View.Roi.Item(i).EditObj.PosNum = 4
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
@@ -82,18 +79,18 @@ Partial Public NotInheritable Class RectangleContour
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X < View.Roi.InitPoint.X Then
-					isLeft = True
+					widthCrossed = True
 				End If
 				If pt.Y > View.Roi.InitPoint.Y Then
-					isUp = True
+					heightCrossed = True
 				End If
-				If isTrue = (isLeft AndAlso isUp) Then
+				If widthCrossed AndAlso heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 4
 				Else
-					If isTrue = isLeft Then
+					If widthCrossed Then
 						View.Roi.Item(i).EditObj.PosNum = 1
 					Else
-						If isTrue = isUp Then
+						If heightCrossed Then
 							View.Roi.Item(i).EditObj.PosNum = 3
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
@@ -110,18 +107,18 @@ Partial Public NotInheritable Class RectangleContour
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X < View.Roi.InitPoint.X Then
-					isLeft = True
+					widthCrossed = True
 				End If
 				If pt.Y < View.Roi.InitPoint.Y Then
-					isUp = True
+					heightCrossed = True
 				End If
-				If isTrue = (isLeft AndAlso isUp) Then
+				If widthCrossed AndAlso heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 1
 				Else
-					If isTrue = isLeft Then
+					If widthCrossed Then
 						View.Roi.Item(i).EditObj.PosNum = 4
 					Else
-						If isTrue = isUp Then
+						If heightCrossed Then
 							View.Roi.Item(i).EditObj.PosNum = 2
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
@@ -138,18 +135,18 @@ Partial Public NotInheritable Class RectangleContour
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X > View.Roi.InitPoint.X Then
-					isLeft = True
+					widthCrossed = True
 				End If
 				If pt.Y < View.Roi.InitPoint.Y Then
-					isUp = True
+					heightCrossed = True
 				End If
-				If isTrue = (isLeft AndAlso isUp) Then
+				If widthCrossed AndAlso heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 2
 				Else
-					If isTrue = isLeft Then
+					If widthCrossed Then
 						View.Roi.Item(i).EditObj.PosNum = 3
 					Else
-						If isTrue = isUp Then
+						If heightCrossed Then
 							View.Roi.Item(i).EditObj.PosNum = 1
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
@@ -173,8 +170,8 @@ Partial Public NotInheritable Class RectangleContour
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				' Top edge: only height and centre Y change; crossing below the opposite edge
 				' hands over to the bottom handle.
-				If pt.Y > View.Roi.InitPoint.Y Then isUp = True
-				If isTrue = isUp Then
+				If pt.Y > View.Roi.InitPoint.Y Then heightCrossed = True
+				If heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 8
 				Else
 					edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -185,8 +182,8 @@ Partial Public NotInheritable Class RectangleContour
 			Case 7
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-				If pt.X < View.Roi.InitPoint.X Then isLeft = True
-				If isTrue = isLeft Then
+				If pt.X < View.Roi.InitPoint.X Then widthCrossed = True
+				If widthCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 9
 				Else
 					edWidth = (pt.X - View.Roi.InitPoint.X)
@@ -197,8 +194,8 @@ Partial Public NotInheritable Class RectangleContour
 			Case 8
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-				If pt.Y < View.Roi.InitPoint.Y Then isUp = True
-				If isTrue = isUp Then
+				If pt.Y < View.Roi.InitPoint.Y Then heightCrossed = True
+				If heightCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 6
 				Else
 					edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -209,8 +206,8 @@ Partial Public NotInheritable Class RectangleContour
 			Case 9
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
-				If pt.X > View.Roi.InitPoint.X Then isLeft = True
-				If isTrue = isLeft Then
+				If pt.X > View.Roi.InitPoint.X Then widthCrossed = True
+				If widthCrossed Then
 					View.Roi.Item(i).EditObj.PosNum = 7
 				Else
 					edWidth = (pt.X - View.Roi.InitPoint.X)

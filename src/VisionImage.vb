@@ -230,7 +230,6 @@ Public NotInheritable Class VisionImage
     ''' </summary>
     Public Sub FillImage(ByVal value As PixelValue, ByVal mask As VisionImage)
         If _image IsNot Nothing AndAlso mask IsNot Nothing Then
-            Dim _r As New RectangleContour(0, 0, Width, Height)
             Dim _bitmap As New PointBitmap(_image)
             _bitmap.LockBits()
             For x As Integer = 0 To Width - 1
@@ -845,7 +844,7 @@ Public NotInheritable Class VisionImage
                         Dim A1 As Double = Overlay.Angle(arc.MidPoint, arc.StartPoint) * (180 / Math.PI)
                         Dim A2 As Double = Overlay.Angle(arc.MidPoint, arc.EndPoint) * (180 / Math.PI)
                         Dim RA As Double
-                        Dim StartA As Double
+                        Dim StepA As Double
                         If arc.ArcDir = Overlay.Direction.CCW Then
                             ' RA is the counter-clockwise sweep from A1 to A2, kept in [0, 360).
                             ' For example, A1 = 350 and A2 = 10 give RA = 20.
@@ -856,26 +855,26 @@ Public NotInheritable Class VisionImage
                             End If
 
                             Dim dR As Double = (R2 - R1) / Int(RA)
-                            ' StartA is the angle step. RA is split into Int(RA) equal steps, each
+                            ' StepA is the angle step. RA is split into Int(RA) equal steps, each
                             ' slightly over one degree, so stepping ends on A1 + RA exactly. For
                             ' RA = 90.5 the step is 90.5 / 90, about 1.0056 degrees. dR spreads R2
                             ' - R1 over the same 90 steps, so the radius moves from R1 at the
                             ' start point to R2 at the end point.
-                            StartA = RA / Int(RA)
+                            StepA = RA / Int(RA)
 
 
                             ' Each unit of arc.Circle adds a full turn to the limit. Past A1 + RA
                             ' the radius stays at R2. When RA is under one degree, Int(RA) is 0
                             ' and the divisions above give infinite or NaN values. The NaN test
                             ' below keeps such points out of the result.
-                            For i As Double = A1 To A1 + RA + arc.Circle * 360 Step StartA
+                            For i As Double = A1 To A1 + RA + arc.Circle * 360 Step StepA
                                 Dim polypoint As New PointContour
                                 If i >= A1 + RA Then
                                     polypoint.X = CSng(arc.MidPoint.X + R2 * Math.Cos(i / (180 / Math.PI)))
                                     polypoint.Y = CSng(arc.MidPoint.Y + R2 * Math.Sin(i / (180 / Math.PI)))
                                 Else
-                                    polypoint.X = CSng(arc.MidPoint.X + (R1 + dR * ((i - A1) / StartA)) * Math.Cos(i / (180 / Math.PI)))
-                                    polypoint.Y = CSng(arc.MidPoint.Y + (R1 + dR * ((i - A1) / StartA)) * Math.Sin(i / (180 / Math.PI)))
+                                    polypoint.X = CSng(arc.MidPoint.X + (R1 + dR * ((i - A1) / StepA)) * Math.Cos(i / (180 / Math.PI)))
+                                    polypoint.Y = CSng(arc.MidPoint.Y + (R1 + dR * ((i - A1) / StepA)) * Math.Sin(i / (180 / Math.PI)))
                                 End If
                                 If Not (Single.IsNaN(polypoint.X) OrElse Single.IsNaN(polypoint.Y)) Then _List_PixelValue.Add(GetPixel(polypoint).Color)
                             Next
@@ -891,16 +890,16 @@ Public NotInheritable Class VisionImage
                             End If
 
                             Dim dR As Double = (R2 - R1) / Int(RA)
-                            StartA = -RA / Int(RA)
+                            StepA = -RA / Int(RA)
 
-                            For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StartA
+                            For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StepA
                                 Dim polypoint As New PointContour
                                 If i <= A1 - RA Then
                                     polypoint.X = CSng(arc.MidPoint.X + R2 * Math.Cos(i / (180 / Math.PI)))
                                     polypoint.Y = CSng(arc.MidPoint.Y + R2 * Math.Sin(i / (180 / Math.PI)))
                                 Else
-                                    polypoint.X = CSng(arc.MidPoint.X + (R1 + dR * Math.Abs((i - A1) / StartA)) * Math.Cos(i / (180 / Math.PI)))
-                                    polypoint.Y = CSng(arc.MidPoint.Y + (R1 + dR * Math.Abs((i - A1) / StartA)) * Math.Sin(i / (180 / Math.PI)))
+                                    polypoint.X = CSng(arc.MidPoint.X + (R1 + dR * Math.Abs((i - A1) / StepA)) * Math.Cos(i / (180 / Math.PI)))
+                                    polypoint.Y = CSng(arc.MidPoint.Y + (R1 + dR * Math.Abs((i - A1) / StepA)) * Math.Sin(i / (180 / Math.PI)))
                                 End If
                                 If Not (Single.IsNaN(polypoint.X) OrElse Single.IsNaN(polypoint.Y)) Then _List_PixelValue.Add(GetPixel(polypoint).Color)
                             Next
@@ -918,24 +917,24 @@ Public NotInheritable Class VisionImage
                             Dim A1 As Double = Overlay.Angle(arcinfo.Center, arc.StartPoint) * (180 / Math.PI)
 
                             Dim RA As Double = arcinfo.CenterAngle
-                            Dim StartA As Double
+                            Dim StepA As Double
 
                             ' The three-point arc keeps the constant radius arcinfo.R and uses the
                             ' same step rule as the center-type arc: RA divided by Int(RA),
                             ' negative for the clockwise case.
                             If arcinfo.Arc_Dir = Overlay.Direction.CCW Then
-                                StartA = RA / Int(RA)
+                                StepA = RA / Int(RA)
 
-                                For i As Double = A1 To A1 + RA + arc.Circle * 360 Step StartA
+                                For i As Double = A1 To A1 + RA + arc.Circle * 360 Step StepA
                                     Dim polypoint As New PointContour
                                     polypoint.X = CSng(arcinfo.Center.X + arcinfo.R * Math.Cos(i / (180 / Math.PI)))
                                     polypoint.Y = CSng(arcinfo.Center.Y + arcinfo.R * Math.Sin(i / (180 / Math.PI)))
                                     If Not (Single.IsNaN(polypoint.X) OrElse Single.IsNaN(polypoint.Y)) Then _List_PixelValue.Add(GetPixel(polypoint).Color)
                                 Next
                             Else
-                                StartA = -RA / Int(RA)
+                                StepA = -RA / Int(RA)
 
-                                For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StartA
+                                For i As Double = A1 To A1 - RA - arc.Circle * 360 Step StepA
                                     Dim polypoint As New PointContour
                                     polypoint.X = CSng(arcinfo.Center.X + arcinfo.R * Math.Cos(i / (180 / Math.PI)))
                                     polypoint.Y = CSng(arcinfo.Center.Y + arcinfo.R * Math.Sin(i / (180 / Math.PI)))
@@ -950,13 +949,13 @@ Public NotInheritable Class VisionImage
 
 
                 Case TypeOf roi.obj Is OvalContour
-                    Dim an As OvalContour = CType(roi.obj, OvalContour)
+                    Dim oval As OvalContour = CType(roi.obj, OvalContour)
                     Dim _List_PixelValue As New List(Of Rgb32Value)
                     Dim _PointContourT As PointContour
                     ' An oval yields exactly 360 samples, one for each whole i from 0 to 359
                     ' passed to Overlay.GetArcPoint.
                     For i As Integer = 0 To 359
-                        _PointContourT = Overlay.GetArcPoint(an.Rectangle, i)
+                        _PointContourT = Overlay.GetArcPoint(oval.Rectangle, i)
                         _List_PixelValue.Add(GetPixel(_PointContourT).Color)
                     Next
                     _PixelValue1D = New PixelValue1D(_List_PixelValue.ToArray)
