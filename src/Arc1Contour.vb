@@ -122,21 +122,21 @@ Public NotInheritable Class Arc1Contour
         Dim Arc As Arc1Contour = DirectCast(View.Roi.Item(i).EditObj.obj, Arc1Contour)
 
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Start
                 ' 起始点处理
                 View.Roi.InitPoint.X = Arc.StartPoint.X
                 View.Roi.InitPoint.Y = Arc.StartPoint.Y
-            Case 2
+            Case PosType.Mid
                 ' 中点处理
 
                 View.Roi.InitPoint.X = Arc.MidPoint.X
                 View.Roi.InitPoint.Y = Arc.MidPoint.Y
-            Case 3
+            Case PosType.End
                 ' 终点处理
                 View.Roi.InitPoint.X = Arc.EndPoint.X
                 View.Roi.InitPoint.Y = Arc.EndPoint.Y
             ' Moving the whole arc anchors on StartPoint, as MoveTo does.
-            Case 4
+            Case PosType.Center
                 View.Roi.InitPoint.X = Arc.StartPoint.X
                 View.Roi.InitPoint.Y = Arc.StartPoint.Y
         End Select
@@ -186,28 +186,28 @@ Public NotInheritable Class Arc1Contour
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
             ' Handles 1 to 3 move one point each and leave the other two unchanged.
-            Case 1
+            Case PosType.Start
                 ' 起始点处理
                 Dim Arc As Arc1Contour = DirectCast(View.Roi.Item(i).EditObj.obj, Arc1Contour)
                 Dim StartPt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Arc.StartPoint.X = StartPt.X
                 Arc.StartPoint.Y = StartPt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 2
+            Case PosType.Mid
                 ' 中点处理
                 Dim Arc As Arc1Contour = DirectCast(View.Roi.Item(i).EditObj.obj, Arc1Contour)
                 Dim MidPt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Arc.MidPoint.X = MidPt.X
                 Arc.MidPoint.Y = MidPt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 3
+            Case PosType.End
                 ' 终点处理
                 Dim Arc As Arc1Contour = DirectCast(View.Roi.Item(i).EditObj.obj, Arc1Contour)
                 Dim EndPt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Arc.EndPoint.X = EndPt.X
                 Arc.EndPoint.Y = EndPt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 4
+            Case PosType.Center
                 Dim Pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 ' Places StartPoint on the pointer and shifts the other points by the same offset.
                 View.Roi.Item(i).Shape.MoveTo(Pt.X, Pt.Y)
@@ -220,11 +220,11 @@ Public NotInheritable Class Arc1Contour
         ' Codes 1 to 3 are point handles (cross cursor), and 4 is the body (move cursor); other
         ' codes change nothing.
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1, 2, 3
+            Case PosType.Start, PosType.Mid, PosType.End
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
-            Case 4
+            Case PosType.Center
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.SizeAll
                 OnRefresh = True

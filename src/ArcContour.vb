@@ -114,7 +114,7 @@ Public NotInheritable Class ArcContour
         ' dividing by 180/π: centre (0, 0), radius 10, StartAngle 90 puts the start handle at (0,
         ' 10).
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 2
+            Case PosType.Start
                 ' 起始点处理
                 Dim StartPoint As New PointContour With {
                 .X = CSng(Arc.Center.X + Arc.Radius * Math.Cos(Arc.StartAngle / (180 / Math.PI))),
@@ -122,7 +122,7 @@ Public NotInheritable Class ArcContour
                  }
                 View.Roi.InitPoint.X = StartPoint.X
                 View.Roi.InitPoint.Y = StartPoint.Y
-            Case 3
+            Case PosType.End
                 ' 终点处理
                 Dim EndPoint As New PointContour With {
                 .X = CSng(Arc.Center.X + Arc.Radius * Math.Cos((Arc.StartAngle + Arc.SweepAngle) / (180 / Math.PI))),
@@ -178,13 +178,13 @@ Public NotInheritable Class ArcContour
 
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Center
                 Dim Arc As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
                 Dim Pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Arc.Center.X = Pt.X
                 Arc.Center.Y = Pt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 2
+            Case PosType.Start
                 ' 起始点处理
                 Dim Arc As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
                 Dim Pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
@@ -204,7 +204,7 @@ Public NotInheritable Class ArcContour
                 Arc.SweepAngle = Arc.SweepAngle Mod 360
                 Arc.StartAngle = CSng(Angle)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 3
+            Case PosType.End
                 ' 终点处理
                 Dim Arc As ArcContour = DirectCast(View.Roi.Item(i).EditObj.obj, ArcContour)
                 Dim Pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
@@ -232,11 +232,11 @@ Public NotInheritable Class ArcContour
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
 
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Center
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.SizeAll
                 OnRefresh = True
-            Case 2, 3
+            Case PosType.Start, PosType.End
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True

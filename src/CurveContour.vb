@@ -130,7 +130,7 @@ Public NotInheritable Class CurveContour
     End Sub
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Curve
                 Dim pt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 ' Translates the whole curve so its first point lands on the pointer.
                 View.Roi.Item(i).Shape.MoveTo(pt.X, pt.Y)
@@ -146,7 +146,7 @@ Public NotInheritable Class CurveContour
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
 
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Curve
                 ' Only items reporting IsScope get the highlight colour; others are reset to the
                 ' default colour.
                 If View.Roi.Item(i).IsScope Then

@@ -135,7 +135,7 @@ Namespace Vision
         End Sub
         Friend Shared Sub MouseMoveSelection(ByVal View As ImageViewer, ByVal i As Integer)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.FreehandLine
                     ' Moves the shape so its first point lands under the cursor plus MouseOffset.
                     Dim point As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                     View.Roi.Item(i).Shape.MoveTo(point.X, point.Y)
@@ -158,7 +158,7 @@ Namespace Vision
         Friend Shared Function CheckEx(ByVal View As ImageViewer, ByVal i As Integer, ByVal Point As PointContour, ByRef OnRefresh As Boolean) As Boolean
             View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.FreehandLine
                     If View.Roi.Item(i).IsScope = True Then
                         View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else

@@ -128,7 +128,7 @@ Namespace Vision
 
         Friend Shared Sub MouseMoveSelection(ByVal View As ImageViewer, ByVal i As Integer)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.FreehandRegion
                     Dim point As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                     View.Roi.Item(i).Shape.MoveTo(point.X, point.Y)
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
@@ -149,7 +149,7 @@ Namespace Vision
         Friend Shared Function CheckEx(ByVal View As ImageViewer, ByVal i As Integer, ByVal Point As PointContour, ByRef OnRefresh As Boolean) As Boolean
             View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.FreehandRegion
                     If View.Roi.Item(i).IsScope = True Then
                         View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else

@@ -162,16 +162,16 @@ Namespace Vision
         End Sub
         Friend Shared Sub MouseMoveSelection(ByVal View As ImageViewer, ByVal i As Integer)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.Start
                     Dim Line As LineContour = CType(View.Roi.Item(i).EditObj.obj, LineContour)
                     ' Start is replaced by a new point object at the cursor plus MouseOffset.
                     Line.Start = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-                Case 2
+                Case PosType.End
                     Dim Line As LineContour = CType(View.Roi.Item(i).EditObj.obj, LineContour)
                     Line.End = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-                Case 3
+                Case PosType.Line
                     ' A whole-line drag converts with imgRect and Zoom as in MouseDown, so Start
                     ' lands on whole image pixels. MoveTo keeps the line's length and direction.
                     Dim _X As Integer = View.Panel1.imgRect.X + CInt((View.LabelPoint.X + View.MouseOffset.X) / View.Zoom)
@@ -188,7 +188,7 @@ Namespace Vision
         Friend Shared Function CheckEx(ByVal View As ImageViewer, ByVal i As Integer, ByVal Point As PointContour, ByRef OnRefresh As Boolean) As Boolean
             View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
             Select Case View.Roi.Item(i).EditObj.PosNum
-                Case 1
+                Case PosType.Start
                     If View.Roi.Item(i).IsScope = True Then
                         View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else
@@ -196,7 +196,7 @@ Namespace Vision
                     End If
                     View.Panel1.Cursor = Cursors.Cross
                     OnRefresh = True
-                Case 2
+                Case PosType.End
                     If View.Roi.Item(i).IsScope = True Then
                         View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else
@@ -204,7 +204,7 @@ Namespace Vision
                     End If
                     View.Panel1.Cursor = Cursors.Cross
                     OnRefresh = True
-                Case 3
+                Case PosType.Line
                     If View.Roi.Item(i).IsScope = True Then
                         View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                     Else

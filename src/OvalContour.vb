@@ -156,19 +156,19 @@ Public NotInheritable Class OvalContour
         ' PosNum 1 is the centre and 6 to 9 are the Left, Right, Top and Bottom edges. Other
         ' values leave InitPoint unchanged.
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Center
                 View.Roi.InitPoint.X = Oval.Center.X
                 View.Roi.InitPoint.Y = Oval.Center.Y
-            Case 6  '边界编辑-Left
+            Case PosType.Left  '边界编辑-Left
                 View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Left).X
                 View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Left).Y
-            Case 7  '边界编辑-Right
+            Case PosType.Right  '边界编辑-Right
                 View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Right).X
                 View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Right).Y
-            Case 8  '边界编辑-Top
+            Case PosType.Top  '边界编辑-Top
                 View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Top).X
                 View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Top).Y
-            Case 9  '边界编辑-Bottom
+            Case PosType.Bottom  '边界编辑-Bottom
                 View.Roi.InitPoint.X = Oval.Point(OvalContour.PosType.Bottom).X
                 View.Roi.InitPoint.Y = Oval.Point(OvalContour.PosType.Bottom).Y
         End Select
@@ -216,7 +216,7 @@ Public NotInheritable Class OvalContour
     End Sub
     Friend Shared Sub MouseMoveSelection(View As Vision.ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Center
                 Dim Oval As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
                 Dim mt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X,
                                                                                  View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
@@ -225,7 +225,7 @@ Public NotInheritable Class OvalContour
                 Oval.Center.X = mt.X
                 Oval.Center.Y = mt.Y
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 6, 7
+            Case PosType.Left, PosType.Right
                 Dim Oval As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
                 Dim mt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X,
                                                                                  View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
@@ -234,7 +234,7 @@ Public NotInheritable Class OvalContour
                 ' and Right handles act alike.
                 Oval.Width = Math.Abs(mt.X - Oval.Center.X) * 2
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 8, 9
+            Case PosType.Top, PosType.Bottom
                 Dim Oval As OvalContour = CType(View.Roi.Item(i).EditObj.obj, OvalContour)
                 Dim mt As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X,
                                                                                  View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
@@ -249,15 +249,15 @@ Public NotInheritable Class OvalContour
         ' The PosNum stored here is what MouseDownSelection and MouseMoveSelection later act on.
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.Center
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.SizeAll
                 OnRefresh = True
-            Case 6, 7
+            Case PosType.Left, PosType.Right
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
-            Case 8, 9
+            Case PosType.Top, PosType.Bottom
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True

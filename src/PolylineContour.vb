@@ -126,8 +126,8 @@ Public NotInheritable Class PolylineContour : Inherits OpenContour
     ''' </summary>
     Friend Shared Sub MouseMoveSelection(View As ImageViewer, i As Integer)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 0
-            Case 1
+            Case PosType.None
+            Case PosType.Polyline
                 Dim Point As PointContour = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 View.Roi.Item(i).Shape.MoveTo(Point.X, Point.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
@@ -145,8 +145,8 @@ Public NotInheritable Class PolylineContour : Inherits OpenContour
 
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 0
-            Case 1
+            Case PosType.None
+            Case PosType.Polyline
                 If View.Roi.Item(i).IsScope Then
                     ' Scoped entries use the image's complementary colour for highlighting.
                     View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor

@@ -27,28 +27,28 @@ Partial Public NotInheritable Class RectangleContour
 	Friend Shared Sub MouseDownSelection(View As ImageViewer, i As Integer)
 		Dim rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RectangleContour)
 		Select Case View.Roi.Item(i).EditObj.PosNum
-			Case 1
+			Case PosType.LeftUp
 				View.Roi.InitPoint.X = rectangle.Right
 				View.Roi.InitPoint.Y = rectangle.Bottom
-			Case 2
+			Case PosType.RightUp
 				View.Roi.InitPoint.X = rectangle.Left
 				View.Roi.InitPoint.Y = rectangle.Bottom
-			Case 3
+			Case PosType.RightDown
 				View.Roi.InitPoint.X = rectangle.Left
 				View.Roi.InitPoint.Y = rectangle.Top
-			Case 4
+			Case PosType.LeftDown
 				View.Roi.InitPoint.X = rectangle.Right
 				View.Roi.InitPoint.Y = rectangle.Top
-			Case 5
+			Case PosType.Center
 				View.Roi.InitPoint.X = rectangle.Center.X
 				View.Roi.InitPoint.Y = rectangle.Center.Y
-			Case 6
+			Case PosType.TopEdge
 				View.Roi.InitPoint.Y = rectangle.Bottom
-			Case 7
+			Case PosType.RightEdge
 				View.Roi.InitPoint.X = rectangle.Left
-			Case 8
+			Case PosType.BottomEdge
 				View.Roi.InitPoint.Y = rectangle.Top
-			Case 9
+			Case PosType.LeftEdge
 				View.Roi.InitPoint.X = rectangle.Right
 		End Select
 	End Sub

@@ -41,7 +41,7 @@ Partial Public NotInheritable Class RectangleContour
 		Dim edWidth As Single, edHeight As Single
 		Dim rectangle As RectangleContour, pt As PointContour
 		Select Case View.Roi.Item(i).EditObj.PosNum
-			Case 1
+			Case PosType.LeftUp
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X > View.Roi.InitPoint.X Then
@@ -54,13 +54,13 @@ Partial Public NotInheritable Class RectangleContour
 				' rectangle keeps its size for this move; the next move resizes through the new
 				' case. Equal coordinates do not switch and give zero width or height.
 				If widthCrossed AndAlso heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 3
+					View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
 				Else
 					If widthCrossed Then
-						View.Roi.Item(i).EditObj.PosNum = 2
+						View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
 					Else
 						If heightCrossed Then
-							View.Roi.Item(i).EditObj.PosNum = 4
+							View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
 							edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -75,7 +75,7 @@ Partial Public NotInheritable Class RectangleContour
 						End If
 					End If
 				End If
-			Case 2
+			Case PosType.RightUp
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X < View.Roi.InitPoint.X Then
@@ -85,13 +85,13 @@ Partial Public NotInheritable Class RectangleContour
 					heightCrossed = True
 				End If
 				If widthCrossed AndAlso heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 4
+					View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
 				Else
 					If widthCrossed Then
-						View.Roi.Item(i).EditObj.PosNum = 1
+						View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
 					Else
 						If heightCrossed Then
-							View.Roi.Item(i).EditObj.PosNum = 3
+							View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
 							edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -103,7 +103,7 @@ Partial Public NotInheritable Class RectangleContour
 						End If
 					End If
 				End If
-			Case 3
+			Case PosType.RightDown
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X < View.Roi.InitPoint.X Then
@@ -113,13 +113,13 @@ Partial Public NotInheritable Class RectangleContour
 					heightCrossed = True
 				End If
 				If widthCrossed AndAlso heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 1
+					View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
 				Else
 					If widthCrossed Then
-						View.Roi.Item(i).EditObj.PosNum = 4
+						View.Roi.Item(i).EditObj.PosNum = PosType.LeftDown
 					Else
 						If heightCrossed Then
-							View.Roi.Item(i).EditObj.PosNum = 2
+							View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
 							edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -131,7 +131,7 @@ Partial Public NotInheritable Class RectangleContour
 						End If
 					End If
 				End If
-			Case 4
+			Case PosType.LeftDown
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X > View.Roi.InitPoint.X Then
@@ -141,13 +141,13 @@ Partial Public NotInheritable Class RectangleContour
 					heightCrossed = True
 				End If
 				If widthCrossed AndAlso heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 2
+					View.Roi.Item(i).EditObj.PosNum = PosType.RightUp
 				Else
 					If widthCrossed Then
-						View.Roi.Item(i).EditObj.PosNum = 3
+						View.Roi.Item(i).EditObj.PosNum = PosType.RightDown
 					Else
 						If heightCrossed Then
-							View.Roi.Item(i).EditObj.PosNum = 1
+							View.Roi.Item(i).EditObj.PosNum = PosType.LeftUp
 						Else
 							edWidth = (pt.X - View.Roi.InitPoint.X)
 							edHeight = (pt.Y - View.Roi.InitPoint.Y)
@@ -159,56 +159,56 @@ Partial Public NotInheritable Class RectangleContour
 						End If
 					End If
 				End If
-			Case 5
+			Case PosType.Center
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				' The centre is placed at the converted cursor point, so the size is unchanged.
 				View.Roi.Item(i).Shape.MoveTo(pt.X, pt.Y)
 				View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-			Case 6
+			Case PosType.TopEdge
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				' Top edge: only height and centre Y change; crossing below the opposite edge
 				' hands over to the bottom handle.
 				If pt.Y > View.Roi.InitPoint.Y Then heightCrossed = True
 				If heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 8
+					View.Roi.Item(i).EditObj.PosNum = PosType.BottomEdge
 				Else
 					edHeight = (pt.Y - View.Roi.InitPoint.Y)
 					rectangle.Height = Math.Abs(edHeight)
 					rectangle.Center.Y = pt.Y - edHeight / 2
 					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
 				End If
-			Case 7
+			Case PosType.RightEdge
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X < View.Roi.InitPoint.X Then widthCrossed = True
 				If widthCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 9
+					View.Roi.Item(i).EditObj.PosNum = PosType.LeftEdge
 				Else
 					edWidth = (pt.X - View.Roi.InitPoint.X)
 					rectangle.Width = Math.Abs(edWidth)
 					rectangle.Center.X = pt.X - edWidth / 2
 					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
 				End If
-			Case 8
+			Case PosType.BottomEdge
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.Y < View.Roi.InitPoint.Y Then heightCrossed = True
 				If heightCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 6
+					View.Roi.Item(i).EditObj.PosNum = PosType.TopEdge
 				Else
 					edHeight = (pt.Y - View.Roi.InitPoint.Y)
 					rectangle.Height = Math.Abs(edHeight)
 					rectangle.Center.Y = pt.Y - edHeight / 2
 					View.OnRoiChanged(Contour.ContoursChangedAction.Change)
 				End If
-			Case 9
+			Case PosType.LeftEdge
 				rectangle = CType(View.Roi.Item(i).EditObj.obj, RectangleContour)
 				pt = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
 				If pt.X > View.Roi.InitPoint.X Then widthCrossed = True
 				If widthCrossed Then
-					View.Roi.Item(i).EditObj.PosNum = 7
+					View.Roi.Item(i).EditObj.PosNum = PosType.RightEdge
 				Else
 					edWidth = (pt.X - View.Roi.InitPoint.X)
 					rectangle.Width = Math.Abs(edWidth)

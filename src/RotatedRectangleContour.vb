@@ -254,62 +254,62 @@ Public NotInheritable Class RotatedRectangleContour
         Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
         Select Case View.Roi.Item(i).EditObj.PosNum
             ' The LeftUp corner is being dragged, so RightDown and its two edges stay fixed.
-            Case 1
+            Case PosType.LeftUp
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.RightEdge).Clone, LineContour)
                 View.Roi.InitLine1 = DirectCast(Rectangle.Line(PosType.BottomEdge).Clone, LineContour)
 
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.RightDown).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.RightDown).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 2
+            Case PosType.RightUp
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.LeftEdge).Clone, LineContour)
                 View.Roi.InitLine1 = DirectCast(Rectangle.Line(PosType.BottomEdge).Clone, LineContour)
 
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.LeftDown).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.LeftDown).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 3
+            Case PosType.RightDown
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.LeftEdge).Clone, LineContour)
                 View.Roi.InitLine1 = DirectCast(Rectangle.Line(PosType.TopEdge).Clone, LineContour)
 
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.LeftUp).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.LeftUp).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 4
+            Case PosType.LeftDown
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.RightEdge).Clone, LineContour)
                 View.Roi.InitLine1 = DirectCast(Rectangle.Line(PosType.TopEdge).Clone, LineContour)
 
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.RightUp).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.RightUp).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 5
+            Case PosType.WidthLeft
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.WidthLeft).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.WidthLeft).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 6
+            Case PosType.WidthRight
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.WidthRight).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.WidthRight).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 7
+            Case PosType.HeightUp
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.HeightUp).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.HeightUp).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
-            Case 8
+            Case PosType.HeightDown
                 View.Roi.InitPoint.X = Rectangle.Point(PosType.HeightDown).X
                 View.Roi.InitPoint.Y = Rectangle.Point(PosType.HeightDown).Y
                 View.Roi.InitPoint.C = Rectangle.Angle
             ' The TopEdge handle stores the bottom edge as the fixed line. Codes 10 to 12 likewise
             ' store the opposite edge.
-            Case 9
+            Case PosType.TopEdge
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.BottomEdge).Clone, LineContour)
-            Case 11
+            Case PosType.BottomEdge
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.TopEdge).Clone, LineContour)
-            Case 10
+            Case PosType.RightEdge
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.LeftEdge).Clone, LineContour)
-            Case 12
+            Case PosType.LeftEdge
                 View.Roi.InitLine = DirectCast(Rectangle.Line(PosType.RightEdge).Clone, LineContour)
             ' The center handles (WidthEdge and HeightEdge codes) move the whole shape.
-            Case 13, 14
+            Case PosType.WidthEdge, PosType.HeightEdge
                 View.Roi.InitPoint.X = Rectangle.Center.X
                 View.Roi.InitPoint.Y = Rectangle.Center.Y
                 View.Roi.InitPoint.C = Rectangle.Angle
@@ -362,7 +362,7 @@ Public NotInheritable Class RotatedRectangleContour
         Dim widthCrossed As Boolean = False
         Dim heightCrossed As Boolean = False
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 13, 14
+            Case PosType.WidthEdge, PosType.HeightEdge
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 ' The mouse position is converted to image coordinates before every geometric
                 ' test.
@@ -371,7 +371,7 @@ Public NotInheritable Class RotatedRectangleContour
                 ' size and angle are kept.
                 View.Roi.Item(i).Shape.MoveTo(mouse.X, mouse.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 1
+            Case PosType.LeftUp
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 ' The perpendicular distances to the two fixed edges become the new Width and
@@ -419,7 +419,7 @@ Public NotInheritable Class RotatedRectangleContour
                 newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
                 View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 2
+            Case PosType.RightUp
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -452,7 +452,7 @@ Public NotInheritable Class RotatedRectangleContour
                 newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
                 View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 3
+            Case PosType.RightDown
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -485,7 +485,7 @@ Public NotInheritable Class RotatedRectangleContour
                 newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
                 View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 4
+            Case PosType.LeftDown
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -518,7 +518,7 @@ Public NotInheritable Class RotatedRectangleContour
                 newCenter.Y = View.Roi.InitPoint.Y + (halfDiagonal * Math.Sin(centerAngle + Rectangle.Angle / (180 / Math.PI)))
                 View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 5
+            Case PosType.WidthLeft
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
@@ -528,7 +528,7 @@ Public NotInheritable Class RotatedRectangleContour
                 ' as radians here and converted to degrees.
                 Rectangle.Angle = ((Overlay.Angle(locVector) * (180 / Math.PI)) + 180) Mod 360
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 6
+            Case PosType.WidthRight
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
@@ -536,19 +536,19 @@ Public NotInheritable Class RotatedRectangleContour
                 ' negative instead of wrapping into 0 to 360.
                 Rectangle.Angle = (Overlay.Angle(locVector) * (180 / Math.PI) Mod 360)
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 7
+            Case PosType.HeightUp
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 Rectangle.Angle = ((Overlay.Angle(locVector) * (180 / Math.PI)) + 90) Mod 360
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 8
+            Case PosType.HeightDown
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim locVector As New PointContour With {.X = mouse.X - Rectangle.Center.X, .Y = mouse.Y - Rectangle.Center.Y}
                 Rectangle.Angle = ((Overlay.Angle(locVector) * (180 / Math.PI)) + 270) Mod 360
                 View.OnRoiChanged(Contour.ContoursChangedAction.Change)
-            Case 9
+            Case PosType.TopEdge
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -573,11 +573,11 @@ Public NotInheritable Class RotatedRectangleContour
                 End If
                 ' This branch runs only when the mouse crossed the fixed edge.
                 If heightCrossed Then
-                    View.Roi.Item(i).EditObj.PosNum = 11
+                    View.Roi.Item(i).EditObj.PosNum = PosType.BottomEdge
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
-            Case 11
+            Case PosType.BottomEdge
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -597,11 +597,11 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
                 If heightCrossed Then
-                    View.Roi.Item(i).EditObj.PosNum = 9
+                    View.Roi.Item(i).EditObj.PosNum = PosType.TopEdge
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
-            Case 12
+            Case PosType.LeftEdge
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -622,11 +622,11 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
                 If widthCrossed Then
-                    View.Roi.Item(i).EditObj.PosNum = 10
+                    View.Roi.Item(i).EditObj.PosNum = PosType.RightEdge
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
-            Case 10
+            Case PosType.RightEdge
                 Dim Rectangle = DirectCast(View.Roi.Item(i).EditObj.obj, RotatedRectangleContour)
                 Dim mouse = View.Roi.ToVisionImage(New PointContour(View.LabelPoint.X + View.MouseOffset.X, View.LabelPoint.Y + View.MouseOffset.Y, PointContour.PointSymbolType.Cross))
                 Dim dist1 = GetVerticalDistance(mouse, View.Roi.InitLine)
@@ -646,7 +646,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Roi.Item(i).Shape.MoveTo(newCenter.X, newCenter.Y)
                 End If
                 If widthCrossed Then
-                    View.Roi.Item(i).EditObj.PosNum = 12
+                    View.Roi.Item(i).EditObj.PosNum = PosType.LeftEdge
                 Else
                     View.OnRoiChanged(Contour.ContoursChangedAction.Change)
                 End If
@@ -658,24 +658,24 @@ Public NotInheritable Class RotatedRectangleContour
         ' case leaves the color and cursor unchanged.
         View.Roi.Item(i).EditObj.PosNum = View.Roi.CheckDistance(i, Point)
         Select Case View.Roi.Item(i).EditObj.PosNum
-            Case 1
+            Case PosType.LeftUp
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 ' OnRefresh is only ever set to True here, so the caller must reset it.
                 OnRefresh = True
-            Case 2
+            Case PosType.RightUp
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
-            Case 3
+            Case PosType.RightDown
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
-            Case 4
+            Case PosType.LeftDown
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.Cross
                 OnRefresh = True
-            Case 5
+            Case PosType.WidthLeft
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 ' The cursor is chosen in 45-degree bands centred on multiples of 45. A value on a
@@ -691,7 +691,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNWSE
                 End If
                 OnRefresh = True
-            Case 6
+            Case PosType.WidthRight
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -704,7 +704,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNWSE
                 End If
                 OnRefresh = True
-            Case 7
+            Case PosType.HeightUp
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 ' Handles on the height axis move across it, so their cursors are turned 90
@@ -719,7 +719,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNESW
                 End If
                 OnRefresh = True
-            Case 8
+            Case PosType.HeightDown
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -732,11 +732,11 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNESW
                 End If
                 OnRefresh = True
-            Case 13, 14
+            Case PosType.WidthEdge, PosType.HeightEdge
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 View.Panel1.Cursor = Cursors.SizeAll
                 OnRefresh = True
-            Case 9
+            Case PosType.TopEdge
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -749,7 +749,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNWSE
                 End If
                 OnRefresh = True
-            Case 10
+            Case PosType.RightEdge
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -762,7 +762,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNESW
                 End If
                 OnRefresh = True
-            Case 11
+            Case PosType.BottomEdge
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
@@ -775,7 +775,7 @@ Public NotInheritable Class RotatedRectangleContour
                     View.Panel1.Cursor = Cursors.SizeNWSE
                 End If
                 OnRefresh = True
-            Case 12
+            Case PosType.LeftEdge
                 View.Roi.Item(i).EditObj.color = View.Roi.Item(i)(View.Image).ComplementaryColor
                 Dim Angle = Rectangle.Angle Mod 360
                 If (Angle >= 22.5 * 15 AndAlso Angle <= 360) OrElse (Angle >= 0 AndAlso Angle <= 22.5) OrElse (Angle >= 22.5 * 7 AndAlso Angle <= 22.5 * 9) Then
